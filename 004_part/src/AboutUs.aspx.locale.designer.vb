@@ -1,0 +1,3 @@
+Partial Class AboutUs
+
+End Class
