@@ -1,0 +1,8 @@
+-- A new database starts a 30-day evaluation. The administrator's password is the
+-- EncryptPassword form of the one the README names.
+INSERT INTO MasterSettings (ExpiryDate, ActivationCode)
+VALUES (current_date + 30, upper(substr(md5(random()::text), 1, 16)));
+
+INSERT INTO Users (Login, Password, MigrateToOtherCryptography) VALUES ('admin', :'adminpassword', 1);
+INSERT INTO UserPermissions (UserId, PermissionName)
+SELECT UserId, p FROM Users, (VALUES ('DeviceManagement'), ('AboutUs')) AS perms(p) WHERE Login = 'admin';
