@@ -3,6 +3,6 @@
 INSERT INTO MasterSettings (ExpiryDate, ActivationCode)
 VALUES (current_date + 30, upper(substr(md5(random()::text), 1, 16)));
 
-INSERT INTO Users (Login, Password, MigrateToOtherCryptography) VALUES ('admin', :'adminpassword', 1);
+INSERT INTO Users (Login, Password, MigrateToOtherCryptography) VALUES ('admin', 'f3Ygz96roLCZi0opw9JX1w==', 1);
 INSERT INTO UserPermissions (UserId, PermissionName)
 SELECT UserId, p FROM Users, (VALUES ('DeviceManagement'), ('AboutUs')) AS perms(p) WHERE Login = 'admin';

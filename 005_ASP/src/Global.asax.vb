@@ -1110,7 +1110,11 @@ Public Class global_asax
 
     Public Sub Application_Error(ByVal sender As Object, ByVal e As EventArgs)
         ' Code that runs when an error occurs
-
+        Dim ex As Exception = Server.GetLastError()
+        If ex IsNot Nothing Then
+            Message.strError = ex.Message
+            Message.strErrorStack = ex.StackTrace
+        End If
     End Sub
 
     Public Sub Session_Start(ByVal sender As Object, ByVal e As EventArgs)

@@ -1,0 +1,18 @@
+#!/usr/bin/env bash
+# Builds everything and runs the tests against a served copy of the program on a database of their own;
+# starts what they need and stops it afterwards.
+set -e
+. "$(dirname "$0")/scripts/serve.sh"
+install_missing
+build
+RUN=$(mktemp -d /tmp/ebio-test.XXXXXX)
+chmod 755 "$RUN"
+cleanup() { stop_web "$RUN"; stop_pg "$RUN/pg"; }
+trap cleanup EXIT
+start_pg "$RUN/pg" 5434
+create_db 5434 ebio_test
+DB="Host=127.0.0.1;Port=5434;Database=ebio_test;Username=postgres"
+cp -r "$ROOT/web" "$RUN/web"
+echo "$DB" >"$RUN/web/Settings.txt"
+start_web "$RUN/web" 8081 9001 "$RUN"
+EBIO_URL=http://127.0.0.1:8081/ EBIO_DB="$DB" dotnet test "$ROOT/tests" -nologo "$@"

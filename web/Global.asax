@@ -1,0 +1,1 @@
+<%@ Application Language="C#" ClassName="eBioServerApplication" Inherits="ASP.global_asax" %>

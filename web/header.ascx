@@ -1,0 +1,2 @@
+<%@ Control Language="C#" Inherits="header" %>
+<div class="header">eBioServer</div>
