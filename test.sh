@@ -5,14 +5,16 @@ set -e
 . "$(dirname "$0")/scripts/serve.sh"
 install_missing
 build
+# Ports (PostgreSQL, HTTP, FastCGI) may be set in EBIO_TEST_PORTS to run beside another copy.
+read -r PGPORT HTTPPORT FCGIPORT <<<"${EBIO_TEST_PORTS:-5434 8081 9001}"
 RUN=$(mktemp -d /tmp/ebio-test.XXXXXX)
 chmod 755 "$RUN"
 cleanup() { stop_web "$RUN"; stop_pg "$RUN/pg"; }
 trap cleanup EXIT
-start_pg "$RUN/pg" 5434
-create_db 5434 ebio_test
-DB="Host=127.0.0.1;Port=5434;Database=ebio_test;Username=postgres"
+start_pg "$RUN/pg" $PGPORT
+create_db $PGPORT ebio_test
+DB="Host=127.0.0.1;Port=$PGPORT;Database=ebio_test;Username=postgres"
 cp -r "$ROOT/web" "$RUN/web"
 echo "$DB" >"$RUN/web/Settings.txt"
-start_web "$RUN/web" 8081 9001 "$RUN"
-EBIO_URL=http://127.0.0.1:8081/ EBIO_DB="$DB" dotnet test "$ROOT/tests" -nologo "$@"
+start_web "$RUN/web" $HTTPPORT $FCGIPORT "$RUN"
+EBIO_URL=http://127.0.0.1:$HTTPPORT/ EBIO_DB="$DB" dotnet test "$ROOT/tests" -nologo "$@"

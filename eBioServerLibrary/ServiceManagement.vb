@@ -14,7 +14,8 @@ Namespace Manage
         ''' recorded, a fresh random value that no terminal holds.
         ''' </summary>
         Public Shared Sub GetActualDeviceActivationCode(ByVal SerialNumber As String, ByRef ActivationCode As String)
-            Throw New NotImplementedException()
+            Dim code As Object = DatabaseConnection.Scalar("", "SELECT ActivationCode FROM DeviceActivation WHERE SerialNumber=@s", "@s", SerialNumber)
+            ActivationCode = If(code Is Nothing, Guid.NewGuid().ToString(), CStr(code))
         End Sub
 
         Public Shared Sub GetVerificationMode(ByVal dictVerifyMode As Dictionary(Of String, String), ByVal sSource As String)
