@@ -47,19 +47,41 @@ Namespace Manage
         End Sub
 
         Public Shared Sub AddSlaveDevices(ByVal SlaveDeviceId As Integer, ByVal MasterDeviceId As Integer, ByVal objErrorObj As ErrorObj)
-            Throw New NotImplementedException()
+            ' The slave's MasterId becomes its master's DeviceId, and the master's becomes 1.
+            Try
+                DatabaseConnection.Execute("", "UPDATE Devices SET MasterId=@m WHERE DeviceId=@s; UPDATE Devices SET MasterId=1 WHERE DeviceId=@m",
+                    "@m", MasterDeviceId, "@s", SlaveDeviceId)
+            Catch ex As Exception
+                objErrorObj.Message = ex.Message
+            End Try
         End Sub
 
         Public Shared Sub DeleteSlaveDevice(ByVal DeviceId As Integer, ByVal objErrorObj As ErrorObj)
-            Throw New NotImplementedException()
+            Try
+                DatabaseConnection.Execute("", "UPDATE Devices SET MasterId=0 WHERE DeviceId=@id", "@id", DeviceId)
+            Catch ex As Exception
+                objErrorObj.Message = ex.Message
+            End Try
         End Sub
 
         Public Shared Sub GetSlaveDeviceListByMaster(ByRef dvDevices As DataView, ByVal MasterId As String, ByVal objErrorObj As ErrorObj)
-            Throw New NotImplementedException()
+            Try
+                dvDevices = DatabaseConnection.Query("", "SELECT DeviceId, DeviceSName, SerialNumber, FaceDeviceType, MasterId FROM Devices WHERE MasterId=@m AND DeviceId<>@m ORDER BY DeviceSName",
+                    "@m", CInt(MasterId)).DefaultView
+            Catch ex As Exception
+                objErrorObj.Message = ex.Message
+            End Try
         End Sub
 
         Public Shared Sub GetEmployeesByMasterId(ByRef dvEmployees As DataView, ByVal MasterId As String, ByVal objErrorObj As ErrorObj)
-            Throw New NotImplementedException()
+            ' The employees the terminal has reported (DeviceUsers).
+            Try
+                dvEmployees = DatabaseConnection.Query("", "SELECT e.EmployeeId, e.EmployeeName, e.EmployeeCode, e.EmployeeCodeInDevice, e.C7, e.EmployeeRFIDNumber, " &
+                    "e.EmployeeDevicePassword, e.EmployeeDeviceGroup FROM Employees e JOIN DeviceUsers du ON du.EmployeeId=e.EmployeeId WHERE du.DeviceId=@m ORDER BY e.EmployeeId",
+                    "@m", CInt(MasterId)).DefaultView
+            Catch ex As Exception
+                objErrorObj.Message = ex.Message
+            End Try
         End Sub
 
     End Class

@@ -222,9 +222,9 @@ Partial Class Manage_AddSlaveDevices
                                 ' plus FaceBio2 or from the Bio column. The chosen value is
                                 ' decrypted either way.
                                 If eBioServerLibrary.DatabaseConnection.DBTypeCode = "123" Then
-                                    Biotmp = eBioServerLibrary.Utilities.Encryption64.Decrypt(Biodata, "ENCRYPTION_KEY_PLACEHOLDER")
+                                    Biotmp = eBioServerLibrary.Utilities.Encryption64.Decrypt(Biodata, "YOUR_ENCRYPTION_KEY")
                                 Else
-                                    Biotmp = eBioServerLibrary.Utilities.Encryption64.Decrypt(drvBio("Bio"), "ENCRYPTION_KEY_PLACEHOLDER")
+                                    Biotmp = eBioServerLibrary.Utilities.Encryption64.Decrypt(drvBio("Bio"), "YOUR_ENCRYPTION_KEY")
                                 End If
 
                                 Dim Biodata1 As String = ""

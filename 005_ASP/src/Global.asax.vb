@@ -844,7 +844,7 @@ Public Class global_asax
                     End If
                     strBioData = singleuserdetailStr(4).Replace("TMP=", "")
                     Dim bData As String = strBioData
-                    Dim strBio = Encryption64.Encrypt(bData, "CHANGEME")
+                    Dim strBio = Encryption64.Encrypt(bData, "YOUR_ENCRYPTION_KEY")
 
                     t_mFaceData.Biotype = "Face"
                     t_mFaceData.Version = strStatus
@@ -890,7 +890,7 @@ Public Class global_asax
                     End If
                     strBioData = singleuserdetailStr(4).Replace("Content=", "")
                     Dim bData As String = strBioData
-                    Dim strBio = Encryption64.Encrypt(bData, "CHANGEME")
+                    Dim strBio = Encryption64.Encrypt(bData, "YOUR_ENCRYPTION_KEY")
 
                     t_mFaceData.Biotype = "Face"
                     t_mFaceData.Version = strStatus
