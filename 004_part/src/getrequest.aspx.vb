@@ -80,7 +80,7 @@ Partial Class getrequest
             For Each ObjDeviceCommand In ObjDeviceCommandlist
                 Dim LongHour As Long
                 If VarDevicetobeActivated = True Then
-                    LongHour = DateDiff(DateInterval.Hour, DateTime.Now, ObjDeviceCommand.CreationDate)
+                    LongHour = DateDiff(DateInterval.Hour, ObjDeviceCommand.CreationDate, DateTime.Now)
                     If LongHour <= 24 Then
                         If ObjDeviceCommand.Title.Contains("Face") Then
                             If eBioServerLibrary.DatabaseConnection.DBTypeCode = "123" Then
