@@ -7,43 +7,106 @@ Namespace Manage
     Partial Public Class DeviceManagement
 
         Public Shared Sub GetDeviceDetails(ByRef dvDevices As DataView, ByVal objErrorObj As ErrorObj, ByVal SortExpression As String, ByVal FilterExpression As String)
-            Throw New NotImplementedException()
+            ' The sort and filter expressions are the callers' own SQL fragments. DeviceStatus is Online while
+            ' the last ping is within TimeOut seconds; SerialNumber1 is the serial number shown in the grid.
+            Try
+                Dim sql As String = "SELECT *, SerialNumber AS SerialNumber1, CASE WHEN TimeOut ~ '^[0-9]+$' AND LastPing >= localtimestamp - TimeOut::int * interval '1 second' " &
+                    "THEN 'Online' ELSE 'Offline' END AS DeviceStatus FROM Devices"
+                If Trim(FilterExpression) <> "" Then sql &= " WHERE " & FilterExpression
+                sql &= " ORDER BY " & If(Trim(SortExpression) <> "", SortExpression, "DeviceId")
+                dvDevices = DatabaseConnection.Query("", sql).DefaultView
+            Catch ex As Exception
+                objErrorObj.Message = ex.Message
+            End Try
         End Sub
 
         Public Shared Sub GetLocationlist(ByVal lstLocation As ArrayList, ByVal objErrorObj As ErrorObj)
-            Throw New NotImplementedException()
+            Try
+                For Each dr As DataRow In DatabaseConnection.Query("", "SELECT DISTINCT DeviceLocation FROM Devices WHERE DeviceLocation<>'' ORDER BY DeviceLocation").Rows
+                    lstLocation.Add(dr(0).ToString())
+                Next
+            Catch ex As Exception
+                objErrorObj.Message = ex.Message
+            End Try
         End Sub
 
+        Private Const DeviceColumns As String = "DeviceFName, DeviceSName, SerialNumber, ConnectionType, IpAddress, BaudRate, ComPort, DeviceLocation, TimeZone, TimeOut, DeviceDirection, FaceDeviceType, DeviceType, CommKey, DeviceActivationCode"
+
+        Private Shared Function DeviceParams(ByVal objDevice As Device) As Object()
+            Dim args As New List(Of Object)
+            For Each c In DeviceColumns.Split({", "}, StringSplitOptions.None)
+                args.Add("@" & c)
+                args.Add(GetType(Device).GetProperty(c).GetValue(objDevice))
+            Next
+            Return args.ToArray()
+        End Function
+
         Public Shared Sub AddDevice(ByRef DeviceId As Integer, ByVal objDevice As Device, ByVal objErrorObj As ErrorObj)
-            Throw New NotImplementedException()
+            Try
+                DeviceId = CInt(DatabaseConnection.Scalar("", "INSERT INTO Devices (" & DeviceColumns & ") VALUES (@" & DeviceColumns.Replace(", ", ", @") & ") RETURNING DeviceId", DeviceParams(objDevice)))
+            Catch ex As Exception
+                objErrorObj.Message = ex.Message
+            End Try
         End Sub
 
         Public Shared Sub UpdateDeviceById(ByVal objDevice As Device, ByVal objErrorObj As ErrorObj)
-            Throw New NotImplementedException()
+            Try
+                DatabaseConnection.Execute("", "UPDATE Devices SET " & String.Join(", ", DeviceColumns.Split({", "}, StringSplitOptions.None).Select(Function(c) c & "=@" & c)) & " WHERE DeviceId=@DeviceId",
+                    DeviceParams(objDevice).Concat({"@DeviceId", objDevice.DeviceId}).ToArray())
+            Catch ex As Exception
+                objErrorObj.Message = ex.Message
+            End Try
         End Sub
 
         Public Shared Sub DeleteDeviceById(ByVal DeviceId As Integer, ByVal objErrorObj As ErrorObj)
-            Throw New NotImplementedException()
+            Try
+                DatabaseConnection.Execute("", "DELETE FROM Devices WHERE DeviceId=@id", "@id", DeviceId)
+            Catch ex As Exception
+                objErrorObj.Message = ex.Message
+            End Try
         End Sub
 
         Public Shared Sub AddDeviceCommand(ByVal SerialNumber As String, ByVal objDeviceCommand As DeviceCommand, ByVal CreationDate As String, ByVal ExecutionDate As String, ByVal objErrorObj As ErrorObj)
-            Throw New NotImplementedException()
+            Try
+                DatabaseConnection.Execute("", "INSERT INTO DeviceCommands (SerialNumber, Title, Type, DeviceCommand, DeviceFaceBio, DeviceFaceBioId, CreationDate, ExecutionDate, Status) " &
+                    "VALUES (@sn, @title, @type, @cmd, @bio, @bioid, @created::timestamp, NULLIF(@executed, '')::timestamp, 'Pending')",
+                    "@sn", SerialNumber, "@title", objDeviceCommand.Title, "@type", objDeviceCommand.Type, "@cmd", objDeviceCommand.DeviceCommand,
+                    "@bio", objDeviceCommand.DeviceFaceBio, "@bioid", objDeviceCommand.DeviceFaceBioId, "@created", CreationDate, "@executed", ExecutionDate)
+            Catch ex As Exception
+                objErrorObj.Message = ex.Message
+            End Try
         End Sub
 
         Public Shared Sub UpdateDeviceOpStampBySerialNumber(ByVal SerialNumber As String, ByVal Stamp As String, ByVal objErrorObj As ErrorObj)
-            Throw New NotImplementedException()
+            Try
+                DatabaseConnection.Execute("", "UPDATE Devices SET OpStamp=@stamp WHERE SerialNumber=@sn", "@stamp", Stamp, "@sn", SerialNumber)
+            Catch ex As Exception
+                objErrorObj.Message = ex.Message
+            End Try
         End Sub
 
         Public Shared Sub UpdateDeviceTransactionStampBySerialNumber(ByVal SerialNumber As String, ByVal Stamp As String, ByVal objErrorObj As ErrorObj)
-            Throw New NotImplementedException()
+            Try
+                DatabaseConnection.Execute("", "UPDATE Devices SET TransactionStamp=@stamp WHERE SerialNumber=@sn", "@stamp", Stamp, "@sn", SerialNumber)
+            Catch ex As Exception
+                objErrorObj.Message = ex.Message
+            End Try
         End Sub
 
         Public Shared Sub UpdateDeviceAttPhotoStampBySerialNumber(ByVal SerialNumber As String, ByVal Stamp As String, ByVal objErrorObj As ErrorObj)
-            Throw New NotImplementedException()
+            Try
+                DatabaseConnection.Execute("", "UPDATE Devices SET AttPhotoStamp=@stamp WHERE SerialNumber=@sn", "@stamp", Stamp, "@sn", SerialNumber)
+            Catch ex As Exception
+                objErrorObj.Message = ex.Message
+            End Try
         End Sub
 
         Public Shared Sub UpdateDeviceIpAddressById(ByVal IpAddress As String, ByVal DeviceId As Integer, ByVal objErrorObj As ErrorObj)
-            Throw New NotImplementedException()
+            Try
+                DatabaseConnection.Execute("", "UPDATE Devices SET IpAddress=@ip WHERE DeviceId=@id", "@ip", IpAddress, "@id", DeviceId)
+            Catch ex As Exception
+                objErrorObj.Message = ex.Message
+            End Try
         End Sub
 
         Public Shared Sub AddSlaveDevices(ByVal SlaveDeviceId As Integer, ByVal MasterDeviceId As Integer, ByVal objErrorObj As ErrorObj)

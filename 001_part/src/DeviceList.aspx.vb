@@ -268,7 +268,7 @@ Public Class Manage_DeviceList
             ' filter string stays empty.
             strLocation = " DeviceLocation='" & Replace(drp_FilterLocation.Text, "'", "''") & "'"
         End If
-        DeviceManagement.GetDeviceDetails(dvDevices, objErrorObj, strLocation, "")
+        DeviceManagement.GetDeviceDetails(dvDevices, objErrorObj, "", strLocation)
 
         ' With no table returned, neither the grid nor dtTempDevices is touched, and both keep
         ' their previous contents.

@@ -192,7 +192,7 @@ Public Class Manage_UploadUsersToMultipleDevice
             FilterStr = " DeviceLocation='" + Me.drp_FilterLocation.Text.Replace("'", "''") + "'"
         End If
 
-        eBioServerLibrary.Manage.DeviceManagement.GetDeviceDetails(objDevice, objStatus, FilterStr, "")
+        eBioServerLibrary.Manage.DeviceManagement.GetDeviceDetails(objDevice, objStatus, "", FilterStr)
 
         ' The renames must run after this check, because a view with no table has no columns to
         ' rename.
