@@ -3,6 +3,7 @@
 ' hidden fields and posts the form. Bound rows are kept in ViewState across postbacks. Posted fields:
 ' {UniqueID}$sel (ticked row indexes), $command (insert|update|delete|rebind), $record (the record as
 ' URL-encoded key=value&...), $page (page index). Insert, update and delete are followed by Rebind.
+' Also here: Flyout and EasyMenu (plain containers) and Combobox (a text input offering its options).
 Imports System.Web.UI.WebControls
 
 Namespace Obout.Grid

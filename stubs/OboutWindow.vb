@@ -1,5 +1,5 @@
-' Stand-ins for the obout Window, Dialog, Flyout, EasyMenu and Combobox controls: plain HTML
-' containers. A Window is shown on load when VisibleOnLoad is set; script opens and closes it through
+' Stand-ins for the obout Window and Dialog controls (Flyout, EasyMenu and Combobox are in OboutGrid.vb):
+' plain HTML containers. A Window is shown on load when VisibleOnLoad is set; script opens and closes it through
 ' the object named after its ID (Open(), Close()).
 Imports System.Web.UI.WebControls
 

@@ -125,7 +125,7 @@ Public Class DeviceListTests
 
     <Fact>
     Public Sub LocationListFiltersTheGridAndPageSizeApplies()
-        Dim here = Unique("Here "), there = Unique("There ")
+        Dim here = Unique("O'Hare "), there = Unique("There ")
         Dim a = NewDevice(here), c = NewDevice(here), elsewhere = NewDevice(there)
         Dim b = OpenAt(here)
         Assert.Contains(">" & a & "<", b.Html)
