@@ -6,16 +6,34 @@ Namespace Manage
 
     Partial Public Class DeviceManagement
 
+        ''' <summary>The template rows of EmployeesBio that the filter keeps, in BioId order.</summary>
         Public Shared Sub GetEmployeeBioWithFilterExperession(ByRef dvBio As DataView, ByVal FilterExpression As String, ByVal objErrorObj As ErrorObj)
-            Throw New NotImplementedException()
+            Try
+                dvBio = DatabaseConnection.Query("", "SELECT * FROM EmployeesBio WHERE " & FilterExpression & " ORDER BY EmployeeId, BioType, BioId").DefaultView
+            Catch ex As Exception
+                objErrorObj.Message = ex.Message
+            End Try
         End Sub
 
         Public Shared Sub DeleteEmployeeFingerBioFromWeb(ByVal FilterExpression As String, ByVal objErrorObj As ErrorObj)
-            Throw New NotImplementedException()
+            Try
+                DatabaseConnection.Execute("", "DELETE FROM EmployeesBio WHERE " & FilterExpression)
+            Catch ex As Exception
+                objErrorObj.Message = ex.Message
+            End Try
         End Sub
 
+        ''' <summary>Stores each template of lstTemplates as the employee's fingerprint BioId, replacing the one stored there.</summary>
         Public Shared Sub SaveEmployeeBioSensorFromWeb(ByVal EmployeeId As Integer, ByVal EmployeeName As String, ByVal Password As String, ByVal UserGroup As Integer, ByVal lstTemplates As ArrayList, ByVal PrimaryKey As String, ByVal BioVersion As String, ByVal objErrorObj As ErrorObj, ByVal BioId As Integer)
-            Throw New NotImplementedException()
+            Try
+                For Each template As String In lstTemplates
+                    DatabaseConnection.Execute("", "INSERT INTO EmployeesBio (EmployeeId, BioId, BioType, Bio, BioVersion) VALUES (@e, @b, 'Fingerprint', @t, @v)" &
+                        " ON CONFLICT (EmployeeId, BioType, BioId) DO UPDATE SET Bio=EXCLUDED.Bio, BioVersion=EXCLUDED.BioVersion, Valid=1",
+                        "@e", EmployeeId, "@b", BioId, "@t", template, "@v", BioVersion)
+                Next
+            Catch ex As Exception
+                objErrorObj.Message = ex.Message
+            End Try
         End Sub
 
     End Class
