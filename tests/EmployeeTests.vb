@@ -55,6 +55,7 @@ Public Class EmployeeTests
         PostEmployee(b, "insert", 0, "txt_employeeName", "New Person", "txt_Employeecode", code, "txt_DeviceCode", code & "d",
             "txt_CardNumber", "12345", "txt_EmpDevicePassword", "77")
         Assert.Equal("Employee Added Successfully.", b.TextOf("Dg_Employee_error"))
+        Assert.Contains("<td>" & code & "</td><td>New Person</td>", b.Html)
         Dim dr = Db.Query("SELECT * FROM Employees WHERE EmployeeCode=@c", "@c", code).Rows(0)
         Assert.Equal("New Person|" & code & "d|12345|77|0|0|2000-01-01|2025-01-01|admin",
             String.Join("|", {"employeename", "employeecodeindevice", "employeerfidnumber", "employeedevicepassword", "c7", "deviceexpiryrule", "deviceexpirystartdate", "deviceexpiryenddate", "lastmodifiedby"}.Select(Function(c) dr(c).ToString())))
@@ -83,6 +84,7 @@ Public Class EmployeeTests
         b.Open("Manage/Manage_Employees.aspx")
         PostEmployee(b, "delete", id, "Dg_Employee$record", "EmployeeId=" & id & "&EmployeeCodeInDevice=x")
         Assert.Equal("Employee Deleted Successfully. ", b.TextOf("Dg_Employee_error"))
+        Assert.DoesNotContain("data-id=""" & id & """", b.Html)
         Assert.Equal(0L, Db.Scalar("SELECT count(*) FROM Employees WHERE EmployeeId=@id", "@id", id))
         Assert.Equal(0L, Db.Scalar("SELECT count(*) FROM EmployeesBio WHERE EmployeeId=@id", "@id", id))
     End Sub

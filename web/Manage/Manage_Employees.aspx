@@ -45,7 +45,7 @@
         <h3>Employees</h3>
         <asp:Label ID="lblError" runat="server" ForeColor="Red" />
         <obout:Grid ID="Dg_Employee" runat="server" PageSize="50" OnInsertCommand="InsertRecord"
-            OnUpdateCommand="InsertRecord" OnDeleteCommand="DeleteRecord">
+            OnUpdateCommand="InsertRecord" OnDeleteCommand="DeleteRecord" OnRebind="Page_Load">
             <Columns>
                 <obout:Column DataField="EmployeeId" HeaderText="Id" Visible="false" />
                 <obout:Column DataField="EmployeeCode" HeaderText="Code" />
