@@ -7,6 +7,7 @@
 <body>
     <form id="form1" runat="server">
         <uc:header ID="MyHeader" runat="server" />
+        <a href="Manage_Employees.aspx">Employees</a>
         <h3>Fingerprints of <asp:Label ID="lbl_EmpName" runat="server" /></h3>
         <input type="hidden" id="fingerTemplate10DB" runat="server" />
         <input type="hidden" id="fingerIdDB" runat="server" />
