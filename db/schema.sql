@@ -159,13 +159,15 @@ CREATE TABLE AttendanceStates (
 -- Attendance logs are kept month by month: DeviceLogTable(month, year) creates that month's table
 -- when it does not exist yet and returns its name (DeviceLogs_<month>_<year>). C1 holds the
 -- direction, C4 the attendance state, C5 the verification mode; UpdateFlag is 1 once the log was
--- sent to the webhook; FileName and AttendancePhoto hold the photo taken with it.
+-- sent to the webhook; FileName and AttendancePhoto hold the photo taken with it; DownloadDate is
+-- when the server filed the log.
 CREATE FUNCTION DeviceLogTable(m integer, y integer) RETURNS text AS $$
 DECLARE
     t text := format('devicelogs_%s_%s', m, y);
 BEGIN
     EXECUTE format('CREATE TABLE IF NOT EXISTS %I (
         DeviceLogId serial PRIMARY KEY,
+        DownloadDate timestamp NOT NULL DEFAULT now(),
         DeviceId integer NOT NULL,
         UserId varchar(100) NOT NULL,
         LogDate timestamp NOT NULL,
