@@ -32,7 +32,7 @@ Public Class DeviceLogTests
         Return b
     End Function
 
-    ''' <summary>The grid row showing this user's log, or "".</summary>
+    ''' <summary>The grid row showing this user's log, or Nothing.</summary>
     Private Function RowOf(ByVal b As Browser, ByVal user As String) As String
         Dim grid = Regex.Match(b.Html, "<table id=""Dg_DeviceLogs1"".*?</table>", RegexOptions.Singleline).Value
         Return Regex.Split(grid, "<tr").FirstOrDefault(Function(r) r.Contains(">" & user & Tag & "<"))
