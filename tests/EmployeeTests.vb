@@ -4,8 +4,7 @@ Public Class EmployeeTests
 
     ''' <summary>A new employee row of its own; returns its EmployeeId.</summary>
     Private Shared Function NewEmployee(ByVal name As String) As Integer
-        Dim code = Guid.NewGuid().ToString("N").Substring(0, 12)
-        Return CInt(Db.Scalar("INSERT INTO Employees (EmployeeName, EmployeeCode, EmployeeCodeInDevice) VALUES (@n, @c, @c) RETURNING EmployeeId", "@n", name, "@c", code))
+        Return CInt(Db.Scalar("INSERT INTO Employees (EmployeeName, EmployeeCode, EmployeeCodeInDevice) VALUES (@n, @c, @c) RETURNING EmployeeId", "@n", name, "@c", NewCode()))
     End Function
 
     ''' <summary>The value of the input with this id.</summary>
@@ -28,6 +27,11 @@ Public Class EmployeeTests
         Return Guid.NewGuid().ToString("N").Substring(0, 12)
     End Function
 
+    ''' <summary>Turns the grid (50 rows a page, in EmployeeId order) to its last page, where the newest employees are.</summary>
+    Private Shared Sub ShowLastPage(ByVal b As Browser)
+        b.PostBack("Dg_Employee$page", ((CLng(Db.Scalar("SELECT count(*) FROM Employees")) - 1) \ 50).ToString())
+    End Sub
+
     ''' <summary>Posts the employee form through the grid command, as the page's Save and Delete buttons do.</summary>
     Private Shared Sub PostEmployee(ByVal b As Browser, ByVal command As String, ByVal employeeId As Integer, ByVal ParamArray fields() As String)
         b.PostBack({"Hdn_EmployeeId", employeeId.ToString(), "Dg_Employee$command", command, "Dg_Employee$record", ""}.Concat(fields).ToArray())
@@ -40,6 +44,7 @@ Public Class EmployeeTests
             " VALUES ('Listed Person', @c, @c, 1, '2024-03-01', '2024-09-30') RETURNING EmployeeId", "@c", code))
         Dim b = Browser.SignedIn()
         b.Open("Manage/Manage_Employees.aspx")
+        ShowLastPage(b)
         Dim row = Regex.Match(b.Html, "<tr>(?:(?!</tr>).)*?<td>" & code & "</td>.*?</tr>", RegexOptions.Singleline).Value
         Assert.Contains("<td>Listed Person</td>", row)
         Assert.Contains("2024-03-01", row)
@@ -55,6 +60,7 @@ Public Class EmployeeTests
         PostEmployee(b, "insert", 0, "txt_employeeName", "New Person", "txt_Employeecode", code, "txt_DeviceCode", code & "d",
             "txt_CardNumber", "12345", "txt_EmpDevicePassword", "77")
         Assert.Equal("Employee Added Successfully.", b.TextOf("Dg_Employee_error"))
+        ShowLastPage(b)
         Assert.Contains("<td>" & code & "</td><td>New Person</td>", b.Html)
         Dim dr = Db.Query("SELECT * FROM Employees WHERE EmployeeCode=@c", "@c", code).Rows(0)
         Assert.Equal("New Person|" & code & "d|12345|77|0|0|2000-01-01|2025-01-01|admin",
