@@ -92,8 +92,8 @@ Public Class DeviceListTests
         Assert.Equal("Android", row("FaceDeviceType"))
         Assert.Equal("10.0.0.5", row("IpAddress"))
         Assert.Equal("AC-" & sn, row("DeviceActivationCode"))
+        b = OpenAt(location)
         Assert.Contains(">" & sn & "<", b.Html)
-        b.Open("Manage/DeviceList.aspx")
         Assert.Contains("<option value=""" & location & """>", b.Html)
     End Sub
 

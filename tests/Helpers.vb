@@ -38,18 +38,23 @@ Public Class Browser
         Return Html
     End Function
 
-    ''' <summary>Posts the current page's form back with its hidden fields, the given fields on top.</summary>
+    ''' <summary>
+    ''' Posts the current page's form back with its hidden fields, the given fields on top (a field may
+    ''' repeat, as ticked grid rows do).
+    ''' </summary>
     Public Function PostBack(ByVal ParamArray fields() As String) As String
-        Dim values As New Dictionary(Of String, String)
-        For Each m As Match In Regex.Matches(Html, "<input type=""hidden"" name=""([^""]+)"" id=""[^""]*"" value=""([^""]*)""")
-            values(m.Groups(1).Value) = WebUtility.HtmlDecode(m.Groups(2).Value)
+        Dim names = fields.Where(Function(f, i) i Mod 2 = 0).ToList()
+        Dim values As New List(Of String)
+        For Each m As Match In Regex.Matches(Html, "<input type=""hidden"" (?:name=""([^""]+)"" id=""[^""]*""|id=""[^""]*"" name=""([^""]+)"")(?: value=""([^""]*)"")?")
+            Dim name = m.Groups(1).Value & m.Groups(2).Value
+            If Not names.Contains(name) Then values.Add(WebUtility.UrlEncode(name) & "=" & WebUtility.UrlEncode(WebUtility.HtmlDecode(m.Groups(3).Value)))
         Next
         For i = 0 To fields.Length - 2 Step 2
-            values(fields(i)) = fields(i + 1)
+            values.Add(WebUtility.UrlEncode(fields(i)) & "=" & WebUtility.UrlEncode(fields(i + 1)))
         Next
         Dim action = WebUtility.HtmlDecode(Regex.Match(Html, "<form [^>]*action=""([^""]*)""").Groups(1).Value)
         Dim target = New Uri(New Uri(New Uri(BaseUrl), Url), action).PathAndQuery
-        Return Open(target, String.Join("&", values.Select(Function(kv) WebUtility.UrlEncode(kv.Key) & "=" & WebUtility.UrlEncode(kv.Value))))
+        Return Open(target, String.Join("&", values))
     End Function
 
     ''' <summary>The text of the element with this id.</summary>

@@ -253,7 +253,7 @@ Public Class Manage_UploadUsersToMultipleDevice
                 End If
             End If
 
-            UploadUsers(filterStr)
+            If rec > 0 Then UploadUsers(filterStr)
         End If
         ' rec counts selected employees. With employees but no devices selected, UploadUsers shows
         ' its own message instead.
