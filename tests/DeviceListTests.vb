@@ -1,6 +1,4 @@
-Imports System.IO
 Imports System.Net
-Imports System.Text
 Imports System.Text.RegularExpressions
 
 Public Class DeviceListTests
@@ -21,40 +19,11 @@ Public Class DeviceListTests
         Return Db.Query("SELECT * FROM DeviceCommands WHERE SerialNumber=@s ORDER BY DeviceCommandId", "@s", sn)
     End Function
 
-    ''' <summary>
-    ''' Posts the page's form as a browser does: every hidden field, the given fields on top (a field may
-    ''' repeat, as ticked rows do). Returns the redirect target, or "" when the page answered itself.
-    ''' </summary>
-    Private Shared Function Post(ByVal b As Browser, ByVal ParamArray fields() As String) As String
-        Dim values As New List(Of KeyValuePair(Of String, String))
-        For Each m As Match In Regex.Matches(b.Html, "<input type=""hidden"" (?:name=""([^""]+)"" id=""[^""]*""|id=""[^""]*"" name=""([^""]+)"")(?: value=""([^""]*)"")?")
-            Dim name = m.Groups(1).Value & m.Groups(2).Value
-            If Not fields.Where(Function(f, i) i Mod 2 = 0).Contains(name) Then values.Add(New KeyValuePair(Of String, String)(name, WebUtility.HtmlDecode(m.Groups(3).Value)))
-        Next
-        For i = 0 To fields.Length - 2 Step 2
-            values.Add(New KeyValuePair(Of String, String)(fields(i), fields(i + 1)))
-        Next
-        Dim req = CType(WebRequest.Create(New Uri(New Uri(Browser.BaseUrl), "Manage/DeviceList.aspx")), HttpWebRequest)
-        req.CookieContainer = b.Cookies
-        req.AllowAutoRedirect = False
-        req.Method = "POST"
-        req.ContentType = "application/x-www-form-urlencoded"
-        Dim bytes = Encoding.UTF8.GetBytes(String.Join("&", values.Select(Function(kv) WebUtility.UrlEncode(kv.Key) & "=" & WebUtility.UrlEncode(kv.Value))))
-        Using s = req.GetRequestStream()
-            s.Write(bytes, 0, bytes.Length)
-        End Using
-        Using resp = CType(req.GetResponse(), HttpWebResponse), reader As New StreamReader(resp.GetResponseStream())
-            If resp.StatusCode = HttpStatusCode.Found Then Return resp.Headers("Location")
-            b.Html = reader.ReadToEnd()
-            Return ""
-        End Using
-    End Function
-
     ''' <summary>The page filtered to one location, as a user picks it in the location list.</summary>
     Private Shared Function OpenAt(ByVal location As String) As Browser
         Dim b = Browser.SignedIn()
         b.Open("Manage/DeviceList.aspx")
-        Post(b, "__EVENTTARGET", "drp_FilterLocation", "drp_FilterLocation", location)
+        b.PostBack("__EVENTTARGET", "drp_FilterLocation", "drp_FilterLocation", location)
         Return b
     End Function
 
@@ -71,7 +40,7 @@ Public Class DeviceListTests
     End Function
 
     Private Shared Sub SaveDevice(ByVal b As Browser, ByVal command As String, ByVal sn As String, ByVal location As String, ByVal deviceId As String)
-        Post(b, "txt_DeviceFName", "Front door " & sn, "txt_DeviceShortName", sn, "txt_SerialNo", sn,
+        b.PostBack("txt_DeviceFName", "Front door " & sn, "txt_DeviceShortName", sn, "txt_SerialNo", sn,
             "drp_ConnectionType", "Tcp/IP", "txt_IpAddress", "10.0.0.5", "drp_Location", location, "txt_TimeZone", "+05:30",
             "txt_TimeOut", "60", "drp_DeviceDiretion", "Out Device", "drp_FaceDeviceType", "Android", "rbtn_DeviceType", "Access Control",
             "txt_DeviceActivationCode", "AC-" & sn, "Hdn_DeviceId", deviceId,
@@ -117,7 +86,7 @@ Public Class DeviceListTests
         Dim location = Unique("Del "), sn = NewDevice(location)
         Dim id = Db.Scalar("SELECT DeviceId FROM Devices WHERE SerialNumber=@s", "@s", sn).ToString()
         Dim b = OpenAt(location)
-        Post(b, "Hdn_DeviceId", id, "grid_Devices$command", "delete", "grid_Devices$record", "DeviceId=" & id)
+        b.PostBack("Hdn_DeviceId", id, "grid_Devices$command", "delete", "grid_Devices$record", "DeviceId=" & id)
         Assert.Equal("Device deleted successfully.", b.TextOf("grid_Devices_error"))
         Assert.Equal(0L, Db.Scalar("SELECT count(*) FROM Devices WHERE SerialNumber=@s", "@s", sn))
         Assert.DoesNotContain(">" & sn & "<", b.Html)
@@ -131,10 +100,10 @@ Public Class DeviceListTests
         Assert.Contains(">" & a & "<", b.Html)
         Assert.Contains(">" & c & "<", b.Html)
         Assert.DoesNotContain(">" & elsewhere & "<", b.Html)
-        Post(b, "txtPageSize", "1", "grid_Devices$command", "rebind")
+        b.PostBack("txtPageSize", "1", "grid_Devices$command", "rebind")
         Assert.Contains(">" & a & "<", b.Html)
         Assert.DoesNotContain(">" & c & "<", b.Html)
-        Post(b, "txtPageSize", "1", "grid_Devices$page", "1")
+        b.PostBack("txtPageSize", "1", "grid_Devices$page", "1")
         Assert.Contains(">" & c & "<", b.Html)
     End Sub
 
@@ -143,7 +112,7 @@ Public Class DeviceListTests
         Dim location = Unique("Cmd ")
         Dim ticked = NewDevice(location), other = NewDevice(location)
         Dim b = OpenAt(location)
-        Post(b, "hidSelectedCommand", "Clear Logs From Device", "chkSelected", "on", "grid_Devices$sel", RowOf(b, ticked), "btnOk", "OK")
+        b.PostBack("hidSelectedCommand", "Clear Logs From Device", "chkSelected", "on", "grid_Devices$sel", RowOf(b, ticked), "btnOk", "OK")
         Assert.Equal("Command Added Succesfully.", Alerted(b))
         Dim cmd = Commands(ticked).Rows.Cast(Of DataRow).Single()
         Assert.Equal("Clear Logs", cmd("Title"))
@@ -158,7 +127,7 @@ Public Class DeviceListTests
         Dim location = Unique("All ")
         Dim a = NewDevice(location), c = NewDevice(location), elsewhere = NewDevice(Unique("Not "))
         Dim b = OpenAt(location)
-        Post(b, "hidSelectedCommand", "Reset Transaction Stamp", "chkAll", "on", "btnOk", "OK")
+        b.PostBack("hidSelectedCommand", "Reset Transaction Stamp", "chkAll", "on", "btnOk", "OK")
         Assert.Equal("Command Added Succesfully.", Alerted(b))
         For Each sn In {a, c}
             Assert.Equal("Reset Transaction Stamp", Commands(sn).Rows(0)("Type"))
@@ -173,11 +142,11 @@ Public Class DeviceListTests
         Dim location = Unique("None ")
         Dim sn = NewDevice(location)
         Dim b = OpenAt(location)
-        Post(b, "hidSelectedCommand", "Reset AttPhoto Stamp", "grid_Devices$sel", RowOf(b, sn), "btnOk", "OK")
+        b.PostBack("hidSelectedCommand", "Reset AttPhoto Stamp", "grid_Devices$sel", RowOf(b, sn), "btnOk", "OK")
         Assert.Equal("Checkbox not selected", Alerted(b))
-        Post(b, "hidSelectedCommand", "Restart Device", "chkSelected", "on", "btnOk", "OK")
+        b.PostBack("hidSelectedCommand", "Restart Device", "chkSelected", "on", "btnOk", "OK")
         Assert.Equal("Please select atleast one device.", Alerted(b))
-        Post(b, "hidSelectedCommand", "Upload Users To Device", "chkSelected", "on", "btnOk", "OK")
+        b.PostBack("hidSelectedCommand", "Upload Users To Device", "chkSelected", "on", "btnOk", "OK")
         Assert.Equal("Please select atleast one device.", Alerted(b))
         Assert.Equal(0, Commands(sn).Rows.Count)
     End Sub
@@ -188,10 +157,11 @@ Public Class DeviceListTests
         Dim sn = NewDevice(location)
         Dim id = Db.Scalar("SELECT DeviceId FROM Devices WHERE SerialNumber=@s", "@s", sn).ToString()
         Dim b = OpenAt(location)
-        Dim target = Post(b, "hidSelectedCommand", "Upload Users To Device", "chkSelected", "on", "grid_Devices$sel", RowOf(b, sn), "btnOk", "OK")
-        Assert.EndsWith("/UploadUsersToDevice.aspx?DeviceId=" & id & ",&SerialNumber=" & sn & ",&DeviceName=" & sn & ",&MasterId=0,&DeviceFaceType=,", target)
-        target = Post(b, "hidSelectedCommand", "Delete Users From Device", "chkAll", "on", "btnOk", "OK")
-        Assert.EndsWith("/DeleteUsersFromDevice.aspx?DeviceId=" & id & ",&SerialNumber=" & sn & ",&DeviceName=" & sn & ",&MasterId=0,", target)
+        b.PostBack("hidSelectedCommand", "Upload Users To Device", "chkSelected", "on", "grid_Devices$sel", RowOf(b, sn), "btnOk", "OK")
+        Assert.EndsWith("/UploadUsersToDevice.aspx?DeviceId=" & id & ",&SerialNumber=" & sn & ",&DeviceName=" & sn & ",&MasterId=0,&DeviceFaceType=,", b.Redirect)
+        b = OpenAt(location)
+        b.PostBack("hidSelectedCommand", "Delete Users From Device", "chkAll", "on", "btnOk", "OK")
+        Assert.EndsWith("/DeleteUsersFromDevice.aspx?DeviceId=" & id & ",&SerialNumber=" & sn & ",&DeviceName=" & sn & ",&MasterId=0,", b.Redirect)
     End Sub
 
     <Fact>
@@ -199,11 +169,11 @@ Public Class DeviceListTests
         Dim location = Unique("Ip ")
         Dim sn = NewDevice(location)
         Dim b = OpenAt(location)
-        Post(b, "hdn_DeviceComm", "Ip Address", "txt_ChangeIpAddress", "192.168.7.20", "chkSelected1", "on", "grid_Devices$sel", RowOf(b, sn), "btn_SaveChange", "Save")
+        b.PostBack("hdn_DeviceComm", "Ip Address", "txt_ChangeIpAddress", "192.168.7.20", "chkSelected1", "on", "grid_Devices$sel", RowOf(b, sn), "btn_SaveChange", "Save")
         Assert.Equal("Command Added Succesfully.", Alerted(b))
         Assert.Equal("C:UniqueId:SET OPTION IPAddress=192.168.7.20" & vbLf, Commands(sn).Rows(0)("DeviceCommand"))
         Assert.Equal("192.168.7.20", Db.Scalar("SELECT IpAddress FROM Devices WHERE SerialNumber=@s", "@s", sn))
-        Post(b, "hdn_DeviceComm", "GateWay", "txt_ChangeIpAddress", "192.168.7.1", "chkAll1", "on", "btn_SaveChange", "Save")
+        b.PostBack("hdn_DeviceComm", "GateWay", "txt_ChangeIpAddress", "192.168.7.1", "chkAll1", "on", "btn_SaveChange", "Save")
         Assert.Equal("C:UniqueId:SET OPTION GATEIPAddress=192.168.7.1" & vbLf, Commands(sn).Rows(1)("DeviceCommand"))
         Assert.Equal("192.168.7.20", Db.Scalar("SELECT IpAddress FROM Devices WHERE SerialNumber=@s", "@s", sn))
     End Sub
@@ -213,7 +183,7 @@ Public Class DeviceListTests
         Dim location = Unique("Enrol ")
         Dim sn = NewDevice(location)
         Dim b = OpenAt(location)
-        Post(b, "hidSelectedCommand", "Enroll User FP", "txtDeviceCode", "1001", "txtFingerId", "6", "chkOverwrite", "on", "grid_Devices$sel", RowOf(b, sn), "btnEnrollOk", "OK")
+        b.PostBack("hidSelectedCommand", "Enroll User FP", "txtDeviceCode", "1001", "txtFingerId", "6", "chkOverwrite", "on", "grid_Devices$sel", RowOf(b, sn), "btnEnrollOk", "OK")
         Assert.Equal("Command Added Succesfully.", Alerted(b))
         Assert.Equal("C:UniqueId:ENROLL_FP PIN=1001" & vbTab & "FID=6" & vbTab & "RETRY=2" & vbTab & "OVERWRITE=1" & vbLf, Commands(sn).Rows(0)("DeviceCommand"))
     End Sub
@@ -224,11 +194,11 @@ Public Class DeviceListTests
         Dim a = NewDevice(location), c = NewDevice(location), mobile = NewDevice(location, "Mobile")
         Dim b = OpenAt(location)
         Dim enrol = {"hidSelectedCommand", "Enroll User FP", "txtDeviceCode", "1001", "txtFingerId", "6", "btnEnrollOk", "OK"}
-        Post(b, enrol)
+        b.PostBack(enrol)
         Assert.Equal("Please select one device.", Alerted(b))
-        Post(b, enrol.Concat({"grid_Devices$sel", RowOf(b, a), "grid_Devices$sel", RowOf(b, c)}).ToArray())
+        b.PostBack(enrol.Concat({"grid_Devices$sel", RowOf(b, a), "grid_Devices$sel", RowOf(b, c)}).ToArray())
         Assert.Equal("Please select one device at a time.", Alerted(b))
-        Post(b, enrol.Concat({"grid_Devices$sel", RowOf(b, mobile)}).ToArray())
+        b.PostBack(enrol.Concat({"grid_Devices$sel", RowOf(b, mobile)}).ToArray())
         Assert.Equal("Do not select device named Mobile", Alerted(b))
         Assert.Equal(0, Commands(a).Rows.Count + Commands(c).Rows.Count + Commands(mobile).Rows.Count)
     End Sub
@@ -238,14 +208,14 @@ Public Class DeviceListTests
         Dim location = Unique("Menu ")
         Dim sn = NewDevice(location)
         Dim b = OpenAt(location)
-        Post(b, "__EVENTTARGET", "btn_ResetOpStamp", "grid_Devices$sel", RowOf(b, sn))
+        b.PostBack("__EVENTTARGET", "btn_ResetOpStamp", "grid_Devices$sel", RowOf(b, sn))
         Assert.Equal("Command Added Succesfully.", Alerted(b))
         Assert.Equal("Reset OpStamp", Commands(sn).Rows(0)("Title"))
         Assert.Equal("0", Db.Scalar("SELECT OpStamp FROM Devices WHERE SerialNumber=@s", "@s", sn))
-        Post(b, "__EVENTTARGET", "btn_UnlockDoor", "grid_Devices$sel", RowOf(b, sn))
+        b.PostBack("__EVENTTARGET", "btn_UnlockDoor", "grid_Devices$sel", RowOf(b, sn))
         Assert.Equal("C:UniqueId:AC_UNLOCK" & vbLf, Commands(sn).Rows(1)("DeviceCommand"))
-        Dim target = Post(b, "__EVENTTARGET", "A4", "grid_Devices$sel", RowOf(b, sn))
-        Assert.EndsWith("&DeviceName=" & sn & ",&CommandType=Block", target)
+        b.PostBack("__EVENTTARGET", "A4", "grid_Devices$sel", RowOf(b, sn))
+        Assert.EndsWith("&DeviceName=" & sn & ",&CommandType=Block", b.Redirect)
     End Sub
 
     <Fact>
@@ -254,9 +224,9 @@ Public Class DeviceListTests
         Dim sn = NewDevice(location)
         Dim b = OpenAt(location)
         Dim row = RowOf(b, sn)
-        Post(b, "HiddenSelectedCommandWindow", "WndClearLogs", "grid_Devices$sel", row, "chkSelected", "on")
+        b.PostBack("HiddenSelectedCommandWindow", "WndClearLogs", "grid_Devices$sel", row, "chkSelected", "on")
         Assert.Contains("value=""" & row & """ checked=""checked""", b.Html)
-        Post(b, "HiddenSelectedCommandWindow", "WndClearLogs", "grid_Devices$sel", row, "btnClearGridSelection", "Clear selection")
+        b.PostBack("HiddenSelectedCommandWindow", "WndClearLogs", "grid_Devices$sel", row, "btnClearGridSelection", "Clear selection")
         Assert.DoesNotContain("value=""" & row & """ checked", b.Html)
     End Sub
 

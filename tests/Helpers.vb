@@ -12,10 +12,14 @@ Public Class Browser
     Public ReadOnly Cookies As New CookieContainer
     Public Property Url As String = ""
     Public Property Html As String = ""
+    ''' <summary>Where the last request was first redirected to (as the Location header says), or "".</summary>
+    Public Property Redirect As String = ""
 
-    Public Function Open(ByVal path As String, Optional ByVal body As String = Nothing) As String
+    Public Function Open(ByVal path As String, Optional ByVal body As String = Nothing, Optional ByVal redirected As Boolean = False) As String
+        If Not redirected Then Redirect = ""
         Dim req = CType(WebRequest.Create(New Uri(New Uri(BaseUrl), path)), HttpWebRequest)
         req.CookieContainer = Cookies
+        req.AllowAutoRedirect = False
         If Url <> "" Then req.Referer = New Uri(New Uri(BaseUrl), Url).ToString()
         If body IsNot Nothing Then
             req.Method = "POST"
@@ -31,8 +35,14 @@ Public Class Browser
         Catch ex As WebException When ex.Response IsNot Nothing
             resp = CType(ex.Response, HttpWebResponse)
         End Try
+        If CInt(resp.StatusCode) \ 100 = 3 Then
+            Dim location = resp.Headers("Location")
+            resp.Close()
+            If Redirect = "" Then Redirect = location
+            Return Open(New Uri(resp.ResponseUri, location).PathAndQuery, Nothing, True)
+        End If
         Using reader As New StreamReader(resp.GetResponseStream())
-            Url = resp.ResponseUri.AbsolutePath
+            Url = resp.ResponseUri.PathAndQuery
             Html = reader.ReadToEnd()
         End Using
         Return Html

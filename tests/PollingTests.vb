@@ -43,7 +43,7 @@ Public Class PollingTests
         Dim unknown = "PTX" & Guid.NewGuid().ToString("N").Substring(0, 12)
         Dim id2 = Queue(unknown, "C:UniqueId:CHECK" & vbLf, Date.Now)
         b.Open("getrequest.aspx?SN=" & unknown)
-        Assert.Equal("/getrequest.aspx", b.Url)
+        Assert.Equal("/getrequest.aspx?SN=" & unknown, b.Url)
         Assert.Equal("OK" & vbLf, b.Html)
         Assert.Equal("W-Error", StatusOf(id2))
     End Sub

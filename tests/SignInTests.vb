@@ -6,7 +6,7 @@ Public Class SignInTests
     Public Sub SignInDuringEvaluationLeadsThroughEvaluationPageToMain()
         Dim b As New Browser
         b.SignIn()
-        Assert.Equal("/EvalutionPeriod.aspx", b.Url)
+        Assert.Equal("/EvalutionPeriod.aspx?Diff=30", b.Url)
         Assert.Equal("30", b.TextOf("lbl_Days"))
         b.PostBack("btn_Continue", "Continue")
         Assert.Equal("/Main.aspx", b.Url)
