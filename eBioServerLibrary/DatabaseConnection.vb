@@ -40,6 +40,15 @@ Public Class DatabaseConnection
         End Using
     End Function
 
+    ''' <summary>Execute, reporting a failure in objErrorObj's Message instead of throwing.</summary>
+    Public Shared Sub TryExecute(ByVal objErrorObj As Data.Common.ErrorObj, sSource As String, sql As String, ParamArray args() As Object)
+        Try
+            Execute(sSource, sql, args)
+        Catch ex As Exception
+            objErrorObj.Message = ex.Message
+        End Try
+    End Sub
+
     Public Shared Function Scalar(sSource As String, sql As String, ParamArray args() As Object) As Object
         Using conn = Open(sSource), cmd = NewCommand(conn, sql, args)
             Return cmd.ExecuteScalar()

@@ -16,11 +16,7 @@ Namespace Manage
         End Sub
 
         Public Shared Sub DeleteEmployeeFingerBioFromWeb(ByVal FilterExpression As String, ByVal objErrorObj As ErrorObj)
-            Try
-                DatabaseConnection.Execute("", "DELETE FROM EmployeesBio WHERE " & FilterExpression)
-            Catch ex As Exception
-                objErrorObj.Message = ex.Message
-            End Try
+            DatabaseConnection.TryExecute(objErrorObj, "", "DELETE FROM EmployeesBio WHERE " & FilterExpression)
         End Sub
 
         ''' <summary>Stores each template of lstTemplates as the employee's fingerprint BioId, replacing the one stored there.</summary>

@@ -8,11 +8,7 @@ Namespace Manage
 
         Public Shared Sub UpdateDeviceLastPingBySerialNumber(ByVal SerialNumber As String, ByVal LastPing As String, ByVal objErrorObj As ErrorObj)
             ' An unknown serial number updates no row and is no error.
-            Try
-                DatabaseConnection.Execute("", "UPDATE Devices SET LastPing=@p::timestamp WHERE SerialNumber=@s", "@p", LastPing, "@s", SerialNumber)
-            Catch ex As Exception
-                objErrorObj.Message = ex.Message
-            End Try
+            DatabaseConnection.TryExecute(objErrorObj, "", "UPDATE Devices SET LastPing=@p::timestamp WHERE SerialNumber=@s", "@p", LastPing, "@s", SerialNumber)
         End Sub
 
         Public Shared Sub GetDeviceCommandsBySerialNumber(ByVal SerialNumber As String, ByVal lstCommands As ArrayList, ByVal objErrorObj As ErrorObj)
@@ -56,29 +52,17 @@ Namespace Manage
         End Sub
 
         Public Shared Sub UpdateDeviceActivationCodeBySerialNumber(ByVal DeviceId As Integer, ByVal DeviceActivationCode As String, ByVal objErrorObj As ErrorObj)
-            Try
-                DatabaseConnection.Execute("", "UPDATE Devices SET DeviceActivationCode=@c WHERE DeviceId=@id", "@c", DeviceActivationCode, "@id", DeviceId)
-            Catch ex As Exception
-                objErrorObj.Message = ex.Message
-            End Try
+            DatabaseConnection.TryExecute(objErrorObj, "", "UPDATE Devices SET DeviceActivationCode=@c WHERE DeviceId=@id", "@c", DeviceActivationCode, "@id", DeviceId)
         End Sub
 
         Public Shared Sub UpdateDeviceCommandStatus(ByVal DeviceCommandId As Integer, ByVal Status As String, ByVal StatusTime As String, ByVal objErrorObj As ErrorObj)
-            Try
-                DatabaseConnection.Execute("", "UPDATE DeviceCommands SET Status=@st, ExecutionDate=@t::timestamp WHERE DeviceCommandId=@id",
-                    "@st", Status, "@t", StatusTime, "@id", DeviceCommandId)
-            Catch ex As Exception
-                objErrorObj.Message = ex.Message
-            End Try
+            DatabaseConnection.TryExecute(objErrorObj, "", "UPDATE DeviceCommands SET Status=@st, ExecutionDate=@t::timestamp WHERE DeviceCommandId=@id",
+                "@st", Status, "@t", StatusTime, "@id", DeviceCommandId)
         End Sub
 
         Public Shared Sub AddDeviceErrorMessage(ByVal SerialNumber As String, ByVal ErrorMessage As String, ByVal ErrorDetails As String, ByVal ErrorDate As String, ByVal objErrorObj As ErrorObj)
-            Try
-                DatabaseConnection.Execute("", "INSERT INTO DeviceErrors (SerialNumber, ErrorMessage, ErrorDetails, ErrorDate) VALUES (@s, @m, @d, @t::timestamp)",
-                    "@s", SerialNumber, "@m", ErrorMessage, "@d", ErrorDetails, "@t", ErrorDate)
-            Catch ex As Exception
-                objErrorObj.Message = ex.Message
-            End Try
+            DatabaseConnection.TryExecute(objErrorObj, "", "INSERT INTO DeviceErrors (SerialNumber, ErrorMessage, ErrorDetails, ErrorDate) VALUES (@s, @m, @d, @t::timestamp)",
+                "@s", SerialNumber, "@m", ErrorMessage, "@d", ErrorDetails, "@t", ErrorDate)
         End Sub
 
         Public Shared Sub GetEmployeeBioPicByEmployeeDeviceCode(ByVal DeviceCode As String, ByRef strBioPic As String, ByVal objErrorObj As ErrorObj, ByRef bytBioPic As Byte())

@@ -50,81 +50,45 @@ Namespace Manage
         End Sub
 
         Public Shared Sub UpdateDeviceById(ByVal objDevice As Device, ByVal objErrorObj As ErrorObj)
-            Try
-                DatabaseConnection.Execute("", "UPDATE Devices SET " & String.Join(", ", DeviceColumns.Split({", "}, StringSplitOptions.None).Select(Function(c) c & "=@" & c)) & " WHERE DeviceId=@DeviceId",
-                    DeviceParams(objDevice).Concat({"@DeviceId", objDevice.DeviceId}).ToArray())
-            Catch ex As Exception
-                objErrorObj.Message = ex.Message
-            End Try
+            DatabaseConnection.TryExecute(objErrorObj, "", "UPDATE Devices SET " & String.Join(", ", DeviceColumns.Split({", "}, StringSplitOptions.None).Select(Function(c) c & "=@" & c)) & " WHERE DeviceId=@DeviceId",
+                DeviceParams(objDevice).Concat({"@DeviceId", objDevice.DeviceId}).ToArray())
         End Sub
 
         Public Shared Sub DeleteDeviceById(ByVal DeviceId As Integer, ByVal objErrorObj As ErrorObj)
-            Try
-                DatabaseConnection.Execute("", "DELETE FROM Devices WHERE DeviceId=@id", "@id", DeviceId)
-            Catch ex As Exception
-                objErrorObj.Message = ex.Message
-            End Try
+            DatabaseConnection.TryExecute(objErrorObj, "", "DELETE FROM Devices WHERE DeviceId=@id", "@id", DeviceId)
         End Sub
 
         Public Shared Sub AddDeviceCommand(ByVal SerialNumber As String, ByVal objDeviceCommand As DeviceCommand, ByVal CreationDate As String, ByVal ExecutionDate As String, ByVal objErrorObj As ErrorObj)
-            Try
-                DatabaseConnection.Execute("", "INSERT INTO DeviceCommands (SerialNumber, Title, Type, DeviceCommand, DeviceFaceBio, DeviceFaceBioId, CreationDate, ExecutionDate, Status) " &
-                    "VALUES (@sn, @title, @type, @cmd, @bio, @bioid, @created::timestamp, NULLIF(@executed, '')::timestamp, 'Pending')",
-                    "@sn", SerialNumber, "@title", objDeviceCommand.Title, "@type", objDeviceCommand.Type, "@cmd", objDeviceCommand.DeviceCommand,
-                    "@bio", objDeviceCommand.DeviceFaceBio, "@bioid", objDeviceCommand.DeviceFaceBioId, "@created", CreationDate, "@executed", ExecutionDate)
-            Catch ex As Exception
-                objErrorObj.Message = ex.Message
-            End Try
+            DatabaseConnection.TryExecute(objErrorObj, "", "INSERT INTO DeviceCommands (SerialNumber, Title, Type, DeviceCommand, DeviceFaceBio, DeviceFaceBioId, CreationDate, ExecutionDate, Status) " &
+                "VALUES (@sn, @title, @type, @cmd, @bio, @bioid, @created::timestamp, NULLIF(@executed, '')::timestamp, 'Pending')",
+                "@sn", SerialNumber, "@title", objDeviceCommand.Title, "@type", objDeviceCommand.Type, "@cmd", objDeviceCommand.DeviceCommand,
+                "@bio", objDeviceCommand.DeviceFaceBio, "@bioid", objDeviceCommand.DeviceFaceBioId, "@created", CreationDate, "@executed", ExecutionDate)
         End Sub
 
         Public Shared Sub UpdateDeviceOpStampBySerialNumber(ByVal SerialNumber As String, ByVal Stamp As String, ByVal objErrorObj As ErrorObj)
-            Try
-                DatabaseConnection.Execute("", "UPDATE Devices SET OpStamp=@stamp WHERE SerialNumber=@sn", "@stamp", Stamp, "@sn", SerialNumber)
-            Catch ex As Exception
-                objErrorObj.Message = ex.Message
-            End Try
+            DatabaseConnection.TryExecute(objErrorObj, "", "UPDATE Devices SET OpStamp=@stamp WHERE SerialNumber=@sn", "@stamp", Stamp, "@sn", SerialNumber)
         End Sub
 
         Public Shared Sub UpdateDeviceTransactionStampBySerialNumber(ByVal SerialNumber As String, ByVal Stamp As String, ByVal objErrorObj As ErrorObj)
-            Try
-                DatabaseConnection.Execute("", "UPDATE Devices SET TransactionStamp=@stamp WHERE SerialNumber=@sn", "@stamp", Stamp, "@sn", SerialNumber)
-            Catch ex As Exception
-                objErrorObj.Message = ex.Message
-            End Try
+            DatabaseConnection.TryExecute(objErrorObj, "", "UPDATE Devices SET TransactionStamp=@stamp WHERE SerialNumber=@sn", "@stamp", Stamp, "@sn", SerialNumber)
         End Sub
 
         Public Shared Sub UpdateDeviceAttPhotoStampBySerialNumber(ByVal SerialNumber As String, ByVal Stamp As String, ByVal objErrorObj As ErrorObj)
-            Try
-                DatabaseConnection.Execute("", "UPDATE Devices SET AttPhotoStamp=@stamp WHERE SerialNumber=@sn", "@stamp", Stamp, "@sn", SerialNumber)
-            Catch ex As Exception
-                objErrorObj.Message = ex.Message
-            End Try
+            DatabaseConnection.TryExecute(objErrorObj, "", "UPDATE Devices SET AttPhotoStamp=@stamp WHERE SerialNumber=@sn", "@stamp", Stamp, "@sn", SerialNumber)
         End Sub
 
         Public Shared Sub UpdateDeviceIpAddressById(ByVal IpAddress As String, ByVal DeviceId As Integer, ByVal objErrorObj As ErrorObj)
-            Try
-                DatabaseConnection.Execute("", "UPDATE Devices SET IpAddress=@ip WHERE DeviceId=@id", "@ip", IpAddress, "@id", DeviceId)
-            Catch ex As Exception
-                objErrorObj.Message = ex.Message
-            End Try
+            DatabaseConnection.TryExecute(objErrorObj, "", "UPDATE Devices SET IpAddress=@ip WHERE DeviceId=@id", "@ip", IpAddress, "@id", DeviceId)
         End Sub
 
         Public Shared Sub AddSlaveDevices(ByVal SlaveDeviceId As Integer, ByVal MasterDeviceId As Integer, ByVal objErrorObj As ErrorObj)
             ' The slave's MasterId becomes its master's DeviceId, and the master's becomes 1.
-            Try
-                DatabaseConnection.Execute("", "UPDATE Devices SET MasterId=@m WHERE DeviceId=@s; UPDATE Devices SET MasterId=1 WHERE DeviceId=@m",
-                    "@m", MasterDeviceId, "@s", SlaveDeviceId)
-            Catch ex As Exception
-                objErrorObj.Message = ex.Message
-            End Try
+            DatabaseConnection.TryExecute(objErrorObj, "", "UPDATE Devices SET MasterId=@m WHERE DeviceId=@s; UPDATE Devices SET MasterId=1 WHERE DeviceId=@m",
+                "@m", MasterDeviceId, "@s", SlaveDeviceId)
         End Sub
 
         Public Shared Sub DeleteSlaveDevice(ByVal DeviceId As Integer, ByVal objErrorObj As ErrorObj)
-            Try
-                DatabaseConnection.Execute("", "UPDATE Devices SET MasterId=0 WHERE DeviceId=@id", "@id", DeviceId)
-            Catch ex As Exception
-                objErrorObj.Message = ex.Message
-            End Try
+            DatabaseConnection.TryExecute(objErrorObj, "", "UPDATE Devices SET MasterId=0 WHERE DeviceId=@id", "@id", DeviceId)
         End Sub
 
         Public Shared Sub GetSlaveDeviceListByMaster(ByRef dvDevices As DataView, ByVal MasterId As String, ByVal objErrorObj As ErrorObj)

@@ -7,12 +7,8 @@ Namespace Manage
 
         ''' <summary>Records this library's version as the product version in MasterSettings.</summary>
         Public Shared Sub AutoUpdateProductVersion(ByVal objErrorObj As ErrorObj)
-            Try
-                DatabaseConnection.Execute("", "UPDATE MasterSettings SET Version=@v WHERE Version IS DISTINCT FROM @v",
-                    "@v", GetType(UserManagement).Assembly.GetName().Version.ToString())
-            Catch ex As Exception
-                objErrorObj.Message = ex.Message
-            End Try
+            DatabaseConnection.TryExecute(objErrorObj, "", "UPDATE MasterSettings SET Version=@v WHERE Version IS DISTINCT FROM @v",
+                "@v", GetType(UserManagement).Assembly.GetName().Version.ToString())
         End Sub
 
         ''' <summary>Sets MigrateToOtherCryptography from the stored account; an unknown login keeps the value given.</summary>
