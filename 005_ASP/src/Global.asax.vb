@@ -44,6 +44,8 @@ Public Class global_asax
         OnCacheRemoveWebHook = New CacheItemRemovedCallback(AddressOf CacheItemRemovedCallbackWebHook)
         System.Web.HttpRuntime.Cache.Insert("eBioServiceWebHook", seconds, Nothing, DateTime.Now.AddSeconds(seconds), Cache.NoSlidingExpiration, CacheItemPriority.NotRemovable, OnCacheRemoveWebHook)
         System.Web.HttpRuntime.Cache.Insert("eBioServiceWebHook1", seconds, Nothing, DateTime.MaxValue, Cache.NoSlidingExpiration, CacheItemPriority.NotRemovable, Nothing)
+        Call New System.Threading.Thread(Sub() CacheItemRemovedCallback("eBioService", seconds, CacheItemRemovedReason.Expired)).Start()
+        Call New System.Threading.Thread(Sub() CacheItemRemovedCallbackWebHook("eBioServiceWebHook", seconds, CacheItemRemovedReason.Expired)).Start()
         Return True
     End Function
     Public Sub CacheItemRemovedCallback(key As String, value As [Object], reason As CacheItemRemovedReason)
@@ -52,7 +54,7 @@ Public Class global_asax
             Dim strWebConfigPath As String = ""
             Try
                 Dim strDirectory As String = AppDomain.CurrentDomain.BaseDirectory
-                strDirectory = strDirectory.Substring(1, strDirectory.LastIndexOf("\"))
+                strDirectory = strDirectory.Substring(1, strDirectory.LastIndexOf(Path.DirectorySeparatorChar))
                 strWebConfigPath = AppDomain.CurrentDomain.BaseDirectory & ""
                 ProcessDeviceLogs(strWebConfigPath)
             Catch ex As Exception
@@ -69,7 +71,7 @@ Public Class global_asax
             Dim strWebConfigPath As String = ""
             Try
                 Dim strDirectory As String = AppDomain.CurrentDomain.BaseDirectory
-                strDirectory = strDirectory.Substring(1, strDirectory.LastIndexOf("\"))
+                strDirectory = strDirectory.Substring(1, strDirectory.LastIndexOf(Path.DirectorySeparatorChar))
                 strWebConfigPath = AppDomain.CurrentDomain.BaseDirectory & ""
                 ProcessLogsForWebHook(strWebConfigPath)
             Catch ex As Exception
@@ -260,7 +262,7 @@ Public Class global_asax
                         ServiceManagement.DeleteAttendancePhoto(CInt(dsDeviceAttendancePhoto.Tables(0).Rows(intCountAttendancePhoto)("AttendancePhotoId")), strWebConfigPath)
                     End If
                     Try
-                        ServiceManagement.UpdateDeviceValidActivationStaus(SplitText(2).ToString, ValidDevice, strWebConfigPath)
+                        ServiceManagement.UpdateDeviceValidActivationStaus(SplitText(1).ToString, ValidDevice, strWebConfigPath)
                     Catch ex As Exception
 
                     End Try
