@@ -285,10 +285,8 @@ Public Class BackgroundTests
             Assert.True(WaitFor(Function() CInt(FlagOf(table, deviceId, pinOk)) = 1))
             Assert.True(WaitFor(Function() hook.Received(Function(b) b.Contains(pinNo)) >= 2))
             Assert.Equal(0, FlagOf(table, deviceId, pinNo))
-            ' The mode is left out here: Global.asax's two loops share dictVerifyMode, which LoadVerificationMode empties and
-            ' refills, so a log read meanwhile is sent with an empty mode. The unsent log, sent again and again, shows it.
             Assert.Equal(1, hook.Received(Function(b) Text.RegularExpressions.Regex.IsMatch(b, "^\{""UserId"": """ & pinOk & """, ""LogDateTime"": """ & at.ToString("yyyy-MM-dd HH:mm:ss") &
-                """, ""SerialNumber"": """ & serial & """,""TransactionMode"": ""[^""]*"",""Direction"": ""in""\}$")))
+                """, ""SerialNumber"": """ & serial & """,""TransactionMode"": ""Fingerprint"",""Direction"": ""in""\}$")))
             Assert.True(WaitFor(Function() hook.Received(Function(b) b.Contains("""UserId"": """ & pinNo & """") AndAlso b.Contains("""TransactionMode"": ""Face"",""Direction"": ""out""}")) >= 1))
         End Using
     End Sub
@@ -314,7 +312,7 @@ Public Class BackgroundTests
                 Next
             End SyncLock
             Assert.Contains(plain, Function(p) Text.RegularExpressions.Regex.IsMatch(p, "^\{""UserId"": """ & pin & """, ""LogDateTime"": """ & at.ToString("yyyy-MM-dd HH:mm:ss") &
-                """, ""SerialNumber"": """ & serial & """,""TransactionMode"": ""[^""]*"",""Direction"": ""in""\}$"))
+                """, ""SerialNumber"": """ & serial & """,""TransactionMode"": ""Fingerprint"",""Direction"": ""in""\}$"))
         End Using
     End Sub
 

@@ -82,8 +82,9 @@ Public Class global_asax
         End While
     End Sub
     Private Sub LoadVerificationMode(ByVal sSource As String)
-        dictVerifyMode = New Dictionary(Of String, String)
-        ServiceManagement.GetVerificationMode(dictVerifyMode, sSource)
+        Dim dictLoaded As New Dictionary(Of String, String)
+        ServiceManagement.GetVerificationMode(dictLoaded, sSource)
+        dictVerifyMode = dictLoaded
 
     End Sub
     Public Sub ProcessDeviceLogs(strWebFolderPath As Object)
