@@ -59,22 +59,19 @@ Namespace Manage
         End Sub
 
         Public Shared Sub AddDeviceCommand(ByVal SerialNumber As String, ByVal objDeviceCommand As DeviceCommand, ByVal CreationDate As String, ByVal ExecutionDate As String, ByVal objErrorObj As ErrorObj)
-            DatabaseConnection.TryExecute(objErrorObj, "", "INSERT INTO DeviceCommands (SerialNumber, Title, Type, DeviceCommand, DeviceFaceBio, DeviceFaceBioId, CreationDate, ExecutionDate, Status) " &
-                "VALUES (@sn, @title, @type, @cmd, @bio, @bioid, @created::timestamp, NULLIF(@executed, '')::timestamp, 'Pending')",
-                "@sn", SerialNumber, "@title", objDeviceCommand.Title, "@type", objDeviceCommand.Type, "@cmd", objDeviceCommand.DeviceCommand,
-                "@bio", objDeviceCommand.DeviceFaceBio, "@bioid", objDeviceCommand.DeviceFaceBioId, "@created", CreationDate, "@executed", ExecutionDate)
+            ServiceManagement.AddDeviceCommand(SerialNumber, objDeviceCommand, CreationDate, ExecutionDate, objErrorObj, "", 0)
         End Sub
 
         Public Shared Sub UpdateDeviceOpStampBySerialNumber(ByVal SerialNumber As String, ByVal Stamp As String, ByVal objErrorObj As ErrorObj)
-            DatabaseConnection.TryExecute(objErrorObj, "", "UPDATE Devices SET OpStamp=@stamp WHERE SerialNumber=@sn", "@stamp", Stamp, "@sn", SerialNumber)
+            ServiceManagement.UpdateDeviceOpStampBySerialNumber(SerialNumber, Stamp, objErrorObj, "")
         End Sub
 
         Public Shared Sub UpdateDeviceTransactionStampBySerialNumber(ByVal SerialNumber As String, ByVal Stamp As String, ByVal objErrorObj As ErrorObj)
-            DatabaseConnection.TryExecute(objErrorObj, "", "UPDATE Devices SET TransactionStamp=@stamp WHERE SerialNumber=@sn", "@stamp", Stamp, "@sn", SerialNumber)
+            ServiceManagement.UpdateDeviceTransactionStampBySerialNumber(SerialNumber, Stamp, objErrorObj, "")
         End Sub
 
         Public Shared Sub UpdateDeviceAttPhotoStampBySerialNumber(ByVal SerialNumber As String, ByVal Stamp As String, ByVal objErrorObj As ErrorObj)
-            DatabaseConnection.TryExecute(objErrorObj, "", "UPDATE Devices SET AttPhotoStamp=@stamp WHERE SerialNumber=@sn", "@stamp", Stamp, "@sn", SerialNumber)
+            ServiceManagement.UpdateDevicePhotoStampBySerialNumber(SerialNumber, Stamp, objErrorObj, "")
         End Sub
 
         Public Shared Sub UpdateDeviceIpAddressById(ByVal IpAddress As String, ByVal DeviceId As Integer, ByVal objErrorObj As ErrorObj)
@@ -92,12 +89,7 @@ Namespace Manage
         End Sub
 
         Public Shared Sub GetSlaveDeviceListByMaster(ByRef dvDevices As DataView, ByVal MasterId As String, ByVal objErrorObj As ErrorObj)
-            Try
-                dvDevices = DatabaseConnection.Query("", "SELECT DeviceId, DeviceSName, SerialNumber, FaceDeviceType, MasterId FROM Devices WHERE MasterId=@m AND DeviceId<>@m ORDER BY DeviceSName",
-                    "@m", CInt(MasterId)).DefaultView
-            Catch ex As Exception
-                objErrorObj.Message = ex.Message
-            End Try
+            ServiceManagement.GetSlaveDeviceListByMaster(dvDevices, MasterId, objErrorObj, "")
         End Sub
 
         Public Shared Sub GetEmployeesByMasterId(ByRef dvEmployees As DataView, ByVal MasterId As String, ByVal objErrorObj As ErrorObj)

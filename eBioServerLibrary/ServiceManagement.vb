@@ -111,11 +111,7 @@ Namespace Manage
         End Sub
 
         Private Shared Sub UpdateDeviceColumn(ByVal Column As String, ByVal SerialNumber As String, ByVal Value As String, ByVal objErrorObj As ErrorObj, ByVal sSource As String)
-            Try
-                DatabaseConnection.Execute(sSource, "UPDATE Devices SET " & Column & "=@v WHERE SerialNumber=@s", "@v", Value, "@s", SerialNumber)
-            Catch ex As Exception
-                objErrorObj.Message = ex.Message
-            End Try
+            DatabaseConnection.TryExecute(objErrorObj, sSource, "UPDATE Devices SET " & Column & "=@v WHERE SerialNumber=@s", "@v", Value, "@s", SerialNumber)
         End Sub
 
         Public Shared Sub UpdateDeviceTransactionStampBySerialNumber(ByVal SerialNumber As String, ByVal Stamp As String, ByVal objErrorObj As ErrorObj, ByVal sSource As String)
@@ -131,12 +127,8 @@ Namespace Manage
         End Sub
 
         Public Shared Sub AddDeviceOperationLogs(ByVal OperationNo As Integer, ByVal OperationTime As String, ByVal SerialNumber As String, ByVal objErrorObj As ErrorObj, ByVal sSource As String)
-            Try
-                DatabaseConnection.Execute(sSource, "INSERT INTO DeviceOperationLogs (SerialNumber, OperationNo, OperationTime) VALUES (@s, @n, @t::timestamp)",
-                    "@s", SerialNumber, "@n", OperationNo, "@t", OperationTime)
-            Catch ex As Exception
-                objErrorObj.Message = ex.Message
-            End Try
+            DatabaseConnection.TryExecute(objErrorObj, sSource, "INSERT INTO DeviceOperationLogs (SerialNumber, OperationNo, OperationTime) VALUES (@s, @n, @t::timestamp)",
+                "@s", SerialNumber, "@n", OperationNo, "@t", OperationTime)
         End Sub
 
         ''' <summary>The slaves of the master whose DeviceId is given.</summary>
@@ -166,12 +158,8 @@ Namespace Manage
         End Sub
 
         Public Shared Sub InsertToDeviceUsers(ByVal sSource As String, ByVal DeviceId As Integer, ByVal EmployeeId As Integer, ByVal UserGroup As String, ByVal objErrorObj As ErrorObj)
-            Try
-                DatabaseConnection.Execute(sSource, "INSERT INTO DeviceUsers (DeviceId, EmployeeId, DeviceGroup) VALUES (@d, @e, @g) ON CONFLICT (DeviceId, EmployeeId) DO UPDATE SET DeviceGroup=@g",
-                    "@d", DeviceId, "@e", EmployeeId, "@g", UserGroup)
-            Catch ex As Exception
-                objErrorObj.Message = ex.Message
-            End Try
+            DatabaseConnection.TryExecute(objErrorObj, sSource, "INSERT INTO DeviceUsers (DeviceId, EmployeeId, DeviceGroup) VALUES (@d, @e, @g) ON CONFLICT (DeviceId, EmployeeId) DO UPDATE SET DeviceGroup=@g",
+                "@d", DeviceId, "@e", EmployeeId, "@g", UserGroup)
         End Sub
 
         Private Shared Sub SaveBio(ByVal sSource As String, ByVal EmployeeId As Integer, ByVal BioType As String, ByVal BioId As Integer, ByVal Bio As String, ByVal Version As String, ByVal Valid As Integer)
@@ -224,11 +212,7 @@ Namespace Manage
         End Sub
 
         Public Shared Sub SaveEmployeePrivilege(ByVal EmployeeId As Integer, ByVal Privilege As String, ByVal objErrorObj As ErrorObj, ByVal sSource As String)
-            Try
-                DatabaseConnection.Execute(sSource, "UPDATE Employees SET C7=@p WHERE EmployeeId=@id", "@p", Privilege, "@id", EmployeeId)
-            Catch ex As Exception
-                objErrorObj.Message = ex.Message
-            End Try
+            DatabaseConnection.TryExecute(objErrorObj, sSource, "UPDATE Employees SET C7=@p WHERE EmployeeId=@id", "@p", Privilege, "@id", EmployeeId)
         End Sub
 
         ''' <summary>Stores BIODATA fingerprints (Type=1) and palms (Type=8) and queues them to the slaves.</summary>
@@ -280,13 +264,9 @@ Namespace Manage
 
         ''' <summary>Stores the user's picture (Base64) and queues it to the slaves.</summary>
         Public Shared Sub SaveEmployeeBioPic(ByVal sSource As String, ByVal EmployeeId As Integer, ByVal Content As String, ByVal objErrorObj As ErrorObj, ByVal dvSlaves As DataView, ByVal DeviceCode As String)
-            Try
-                DatabaseConnection.Execute(sSource, "UPDATE Employees SET BIOPhoto1=@c WHERE EmployeeId=@id", "@c", Content, "@id", EmployeeId)
-                QueueToSlaves(sSource, dvSlaves, "Add User Pic " & DeviceCode, "Add User Pic",
-                    Function(t) "C:UniqueId:DATA UPDATE USERPIC PIN=" & DeviceCode & vbTab & "FileName=" & DeviceCode & ".jpg" & vbTab & "SIZE=" & Content.Length & vbTab & "Content=" & Content & vbLf, objErrorObj)
-            Catch ex As Exception
-                objErrorObj.Message = ex.Message
-            End Try
+            DatabaseConnection.TryExecute(objErrorObj, sSource, "UPDATE Employees SET BIOPhoto1=@c WHERE EmployeeId=@id", "@c", Content, "@id", EmployeeId)
+            QueueToSlaves(sSource, dvSlaves, "Add User Pic " & DeviceCode, "Add User Pic",
+                Function(t) "C:UniqueId:DATA UPDATE USERPIC PIN=" & DeviceCode & vbTab & "FileName=" & DeviceCode & ".jpg" & vbTab & "SIZE=" & Content.Length & vbTab & "Content=" & Content & vbLf, objErrorObj)
         End Sub
 
         ''' <summary>Queues a command for the terminal, Pending. Priority is not kept: the queue is handed out in order.</summary>
