@@ -30,16 +30,7 @@ Namespace Manage
         End Sub
 
         Public Shared Sub GetDeviceIdBySerialNumber(ByVal SerialNumber As String, ByRef DeviceId As Integer, ByVal objErrorObj As ErrorObj, ByRef DeviceActivationCode As String)
-            ' DeviceId 0 for an unknown serial number.
-            Try
-                DeviceId = 0
-                Dim dt As DataTable = DatabaseConnection.Query("", "SELECT DeviceId, DeviceActivationCode FROM Devices WHERE SerialNumber=@s", "@s", SerialNumber)
-                If dt.Rows.Count = 0 Then Exit Sub
-                DeviceId = CInt(dt.Rows(0)("DeviceId"))
-                DeviceActivationCode = CStr(dt.Rows(0)("DeviceActivationCode"))
-            Catch ex As Exception
-                objErrorObj.Message = ex.Message
-            End Try
+            ServiceManagement.GetDeviceIdBySerialNumber(SerialNumber, DeviceId, objErrorObj, "", 0, "", DeviceActivationCode)
         End Sub
 
         Public Shared Sub CreateMetaDatatableForDeviceActivationService(ByRef objData As DataTable, ByVal SerialNumber As String, ByVal objMasterSettings As MasterSettings)
