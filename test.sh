@@ -9,7 +9,7 @@ build
 read -r PGPORT HTTPPORT FCGIPORT <<<"${EBIO_TEST_PORTS:-5434 8081 9001}"
 RUN=$(mktemp -d /tmp/ebio-test.XXXXXX)
 chmod 755 "$RUN"
-cleanup() { stop_web "$RUN"; stop_pg "$RUN/pg"; }
+cleanup() { stop_web "$RUN"; stop_pg "$RUN/pg"; rm -rf "$RUN"; }
 trap cleanup EXIT
 start_pg "$RUN/pg" $PGPORT
 create_db $PGPORT ebio_test
