@@ -23,9 +23,7 @@ Namespace Manage
         Public Shared Sub SaveEmployeeBioSensorFromWeb(ByVal EmployeeId As Integer, ByVal EmployeeName As String, ByVal Password As String, ByVal UserGroup As Integer, ByVal lstTemplates As ArrayList, ByVal PrimaryKey As String, ByVal BioVersion As String, ByVal objErrorObj As ErrorObj, ByVal BioId As Integer)
             Try
                 For Each template As String In lstTemplates
-                    DatabaseConnection.Execute("", "INSERT INTO EmployeesBio (EmployeeId, BioId, BioType, Bio, BioVersion) VALUES (@e, @b, 'Fingerprint', @t, @v)" &
-                        " ON CONFLICT (EmployeeId, BioType, BioId) DO UPDATE SET Bio=EXCLUDED.Bio, BioVersion=EXCLUDED.BioVersion, Valid=1",
-                        "@e", EmployeeId, "@b", BioId, "@t", template, "@v", BioVersion)
+                    ServiceManagement.SaveBio("", EmployeeId, "Fingerprint", BioId, template, BioVersion, 1)
                 Next
             Catch ex As Exception
                 objErrorObj.Message = ex.Message

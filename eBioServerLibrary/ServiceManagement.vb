@@ -162,7 +162,7 @@ Namespace Manage
                 "@d", DeviceId, "@e", EmployeeId, "@g", UserGroup)
         End Sub
 
-        Private Shared Sub SaveBio(ByVal sSource As String, ByVal EmployeeId As Integer, ByVal BioType As String, ByVal BioId As Integer, ByVal Bio As String, ByVal Version As String, ByVal Valid As Integer)
+        Friend Shared Sub SaveBio(ByVal sSource As String, ByVal EmployeeId As Integer, ByVal BioType As String, ByVal BioId As Integer, ByVal Bio As String, ByVal Version As String, ByVal Valid As Integer)
             DatabaseConnection.Execute(sSource, "INSERT INTO EmployeesBio (EmployeeId, BioId, BioType, Bio, BioVersion, Valid) VALUES (@e, @i, @t, @b, @v, @ok) " &
                 "ON CONFLICT (EmployeeId, BioType, BioId) DO UPDATE SET Bio=@b, BioVersion=@v, Valid=@ok",
                 "@e", EmployeeId, "@i", BioId, "@t", BioType, "@b", Bio, "@v", Version, "@ok", Valid)
