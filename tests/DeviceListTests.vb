@@ -165,6 +165,19 @@ Public Class DeviceListTests
     End Sub
 
     <Fact>
+    Public Sub MenuUploadUsersQueuesTheTickedEmployee()
+        Dim location = Unique("MenuUp ")
+        Dim sn = NewDevice(location)
+        Dim pin = Unique("P")
+        Db.Query("INSERT INTO Employees (EmployeeName, EmployeeCode, EmployeeCodeInDevice) VALUES ('Ann', @c, @c)", "@c", pin)
+        Dim b = OpenAt(location)
+        b.PostBack("__EVENTTARGET", "A2", "grid_Devices$sel", RowOf(b, sn))
+        Dim row = Regex.Match(b.Html, "name=""Dg_Employees\$sel"" value=""(\d+)""[^>]*/></td>(?:(?!</tr>).)*>" & pin & "<", RegexOptions.Singleline).Groups(1).Value
+        b.PostBack("Dg_Employees$sel", row, "chk_Card", "on", "chk_FingerPrints", "on", "btn_Upload", "Upload")
+        Assert.StartsWith("C:UniqueId:DATA USER PIN=" & pin & vbTab & "Name=Ann", Commands(sn).Rows(0)("DeviceCommand"))
+    End Sub
+
+    <Fact>
     Public Sub SettingsWindowQueuesSetOptionAndStoresTheNewIp()
         Dim location = Unique("Ip ")
         Dim sn = NewDevice(location)

@@ -526,7 +526,7 @@ Public Class Manage_DeviceList
         End If
     End Sub
     ''' <summary>
-    ''' The three lists hold the selected devices' ids, serials and short names. Each ends with a
+    ''' The lists hold the selected devices' ids, serials, short names, master ids and face types. Each ends with a
     ''' trailing comma, for example "3,7,". They are passed to the upload page unencoded.
     ''' </summary>
     Sub btn_UploadUsersToDevice_onserverclick(ByVal sender As Object, ByVal e As EventArgs)
@@ -534,6 +534,8 @@ Public Class Manage_DeviceList
         Dim strDeviceIds As String = ""
         Dim strSerialNumbers As String = ""
         Dim strDevices As String = ""
+        Dim strMasterIds As String = ""
+        Dim strDeviceFaceTypes As String = ""
         If grid_Devices.SelectedRecords Is Nothing = False Then
             Dim htRecord As Hashtable
             ' An empty selection still redirects, with empty lists.
@@ -541,8 +543,10 @@ Public Class Manage_DeviceList
                 strDeviceIds = strDeviceIds + htRecord("DeviceId") + ","
                 strSerialNumbers = strSerialNumbers + htRecord("SerialNumber") + ","
                 strDevices = strDevices + htRecord("DeviceSName") + ","
+                strMasterIds = strMasterIds + htRecord("MasterId") + ","
+                strDeviceFaceTypes = strDeviceFaceTypes + htRecord("FaceDeviceType") + ","
             Next
-            Dim strUploadScreen As String = "UploadUsersToDevice.aspx?DeviceId=" & strDeviceIds & "&SerialNumber=" & strSerialNumbers & "&DeviceName=" & strDevices
+            Dim strUploadScreen As String = "UploadUsersToDevice.aspx?DeviceId=" & strDeviceIds & "&SerialNumber=" & strSerialNumbers & "&DeviceName=" & strDevices & "&MasterId=" & strMasterIds & "&DeviceFaceType=" & strDeviceFaceTypes
             Response.Redirect(strUploadScreen)
 
         End If
@@ -1089,14 +1093,16 @@ Public Class Manage_DeviceList
         Dim strDeviceIds As String = ""
         Dim strSerialNumbers As String = ""
         Dim strDevices As String = ""
+        Dim strMasterIds As String = ""
         If grid_Devices.SelectedRecords Is Nothing = False Then
             Dim htRecord As Hashtable
             For Each htRecord In grid_Devices.SelectedRecords
                 strDeviceIds = strDeviceIds + htRecord("DeviceId") + ","
                 strSerialNumbers = strSerialNumbers + htRecord("SerialNumber") + ","
                 strDevices = strDevices + htRecord("DeviceSName") + ","
+                strMasterIds = strMasterIds + htRecord("MasterId") + ","
             Next
-            Dim strUploadScreen As String = "DeleteUsersFromDevice.aspx?DeviceId=" & strDeviceIds & "&SerialNumber=" & strSerialNumbers & "&DeviceName=" & strDevices
+            Dim strUploadScreen As String = "DeleteUsersFromDevice.aspx?DeviceId=" & strDeviceIds & "&SerialNumber=" & strSerialNumbers & "&DeviceName=" & strDevices & "&MasterId=" & strMasterIds
             Response.Redirect(strUploadScreen)
 
         End If
