@@ -172,8 +172,7 @@ Public Class DeviceListTests
         Db.Query("INSERT INTO Employees (EmployeeName, EmployeeCode, EmployeeCodeInDevice) VALUES ('Ann', @c, @c)", "@c", pin)
         Dim b = OpenAt(location)
         b.PostBack("__EVENTTARGET", "A2", "grid_Devices$sel", RowOf(b, sn))
-        Dim row = Regex.Match(b.Html, "name=""Dg_Employees\$sel"" value=""(\d+)""[^>]*/></td>(?:(?!</tr>).)*>" & pin & "<", RegexOptions.Singleline).Groups(1).Value
-        b.PostBack("Dg_Employees$sel", row, "chk_Card", "on", "chk_FingerPrints", "on", "btn_Upload", "Upload")
+        b.PostBack("Dg_Employees$sel", UploadTests.RowOf(b, "Dg_Employees", pin), "chk_Card", "on", "chk_FingerPrints", "on", "btn_Upload", "Upload")
         Assert.StartsWith("C:UniqueId:DATA USER PIN=" & pin & vbTab & "Name=Ann", Commands(sn).Rows(0)("DeviceCommand"))
     End Sub
 

@@ -25,7 +25,7 @@ Public Class UploadTests
     End Function
 
     ''' <summary>The tick-box value of the grid row that shows this text in one of its cells.</summary>
-    Private Shared Function RowOf(ByVal b As Browser, ByVal grid As String, ByVal text As String) As String
+    Friend Shared Function RowOf(ByVal b As Browser, ByVal grid As String, ByVal text As String) As String
         For Each m As Match In Regex.Matches(b.Html, "name=""" & Regex.Escape(grid) & "\$sel"" value=""(\d+)""[^>]*/></td>(.*?)</tr>", RegexOptions.Singleline)
             If m.Groups(2).Value.Contains(">" & text & "<") Then Return m.Groups(1).Value
         Next
