@@ -96,6 +96,9 @@ Public Class DeviceLogTests
         b.Open("Manage/ViewAttendancePhoto.aspx?TableName=devicelogs_4_2091&Id=" & without)
         Assert.Contains("id=""img_Photo""", b.Html)
         Assert.DoesNotContain("data:image", b.Html)
+        Dim stranger As New Browser
+        stranger.Open("Manage/" & link)
+        Assert.Equal("/LogOut.aspx", stranger.Url)
     End Sub
 
 End Class

@@ -12,6 +12,19 @@ Public Class Manage_ViewAttendancePhoto
     Protected WithEvents form1 As System.Web.UI.HtmlControls.HtmlForm
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
+        ' Signed-in users holding "DeviceManagement" only, as on the log list that links here.
+        If Not Session("AuthToken") Is Nothing AndAlso Not Request.Cookies("AuthToken") Is Nothing Then
+            If Not Session("AuthToken").ToString.Equals(Request.Cookies("AuthToken").Value) Then
+                Response.Redirect("~/LogOut.aspx")
+            End If
+        Else
+            Response.Redirect("~/LogOut.aspx")
+        End If
+        Dim objUser As eBioServerLibrary.Data.Admin.User = Me.Session("LoginUser")
+        If Not objUser.PermissionNameList.Contains("DeviceManagement") Then
+            Response.Redirect("~/UserPermissions.aspx")
+        End If
+
         If Not IsPostBack Then
             ' Display photo if image ID is specified in the querystring
 
