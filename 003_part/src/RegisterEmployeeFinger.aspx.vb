@@ -119,7 +119,9 @@ Public Class Manage_RegisterEmployeeFinger
         FilterExp = " EmployeeId=" & employeeId.ToString() & "  and BioType='Fingerprint' "
         eBioServerLibrary.Manage.DeviceManagement.DeleteEmployeeFingerBioFromWeb(FilterExp, errorObj)
 
-        If templates <> "" And templates <> " " Then
+        If errorObj.Message <> "" Then
+            lblResult.Text = errorObj.Message
+        ElseIf templates <> "" And templates <> " " Then
 
             errorObj = New eBioServerLibrary.Data.Common.ErrorObj
 
