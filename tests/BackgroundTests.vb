@@ -117,6 +117,19 @@ Public Class BackgroundTests
     End Sub
 
     <Fact>
+    Public Sub ADumpRowWithoutStampAndSerialHoldsUpNoLaterLogs()
+        Dim serial = NewCode("BGM"), pin = NewCode("")
+        Dim deviceId = Terminal(serial)
+        Dim bad = Db.Scalar("INSERT INTO DeviceTransactionDump (DeviceTransactionName, DeviceTransactionData) VALUES ('ATTLOG', '') RETURNING DeviceTransactionId")
+        Try
+            Assert.True(Gone("DeviceTransactionDump", "DeviceTransactionId", PushLogs(serial, "9001", pin & vbTab & "2025-03-14 08:00:00" & vbTab & "0" & vbTab & "1" & vbTab & "0" & vbTab & "0" & vbLf)))
+            Assert.NotNull(Db.Scalar("SELECT 1 FROM " & LogTable(#3/14/2025#) & " WHERE DeviceId=@d AND UserId=@u", "@d", deviceId, "@u", pin))
+        Finally
+            Db.Query("DELETE FROM DeviceTransactionDump WHERE DeviceTransactionId=@id", "@id", bad)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub DumpsOfTerminalsWithoutActivationOrUnknownAreDropped()
         Dim serial = NewCode("BGW"), pin = NewCode("")
         Dim deviceId = Terminal(serial, activated:=False)

@@ -128,41 +128,44 @@ Public Class global_asax
             dsDeviceLogs = New DataSet()
             ServiceManagement.GetDeviceTransactionDump(dsDeviceLogs, strWebConfigPath)
             For intCount = 0 To dsDeviceLogs.Tables(0).Rows.Count - 1
-                strSerialNumber = CType(dsDeviceLogs.Tables(0).Rows(intCount)("DeviceTransactionName"), String)
-                strDeviceLogsString = CType(dsDeviceLogs.Tables(0).Rows(intCount)("DeviceTransactionData"), String)
-                Dim SplitText() As String = strSerialNumber.Split("_")
-                strTransactionStamp = SplitText(1).ToString
-                Dim bDirtyHeader As Boolean = False
+                Try
+                    strSerialNumber = CType(dsDeviceLogs.Tables(0).Rows(intCount)("DeviceTransactionName"), String)
+                    strDeviceLogsString = CType(dsDeviceLogs.Tables(0).Rows(intCount)("DeviceTransactionData"), String)
+                    Dim SplitText() As String = strSerialNumber.Split("_")
+                    strTransactionStamp = SplitText(1).ToString
+                    Dim bDirtyHeader As Boolean = False
 
-                objErrorObj = New ErrorObj
-                Dim DeviceId As Integer = 0
-                Dim MasterId As Integer = 0
-                Dim FaceDeviceType As String = ""
-                Dim ValidActivatedDevice As Boolean = False
-                Dim ValidDevice As String = ""
-                If CheckDeviceExists(SplitText(2).ToString, DeviceId, strWebConfigPath, strErrorFilePath, MasterId, FaceDeviceType, ValidActivatedDevice) Then
-                    If ValidActivatedDevice Then
-                        ValidDevice = "Valid"
-                        If (AddMonthwiseDeviceLogs(DeviceId, strDeviceLogsString, bDirtyHeader, False, SplitText(2).ToString, strWebConfigPath, strErrorFilePath, ObjMasterSettings1, MasterId)) Then
-                            If (bDirtyHeader) Then
-                                If (Not UpdateDeviceTransactionStamp(SplitText(2).ToString, strTransactionStamp, strWebConfigPath)) Then
+                    objErrorObj = New ErrorObj
+                    Dim DeviceId As Integer = 0
+                    Dim MasterId As Integer = 0
+                    Dim FaceDeviceType As String = ""
+                    Dim ValidActivatedDevice As Boolean = False
+                    Dim ValidDevice As String = ""
+                    If CheckDeviceExists(SplitText(2).ToString, DeviceId, strWebConfigPath, strErrorFilePath, MasterId, FaceDeviceType, ValidActivatedDevice) Then
+                        If ValidActivatedDevice Then
+                            ValidDevice = "Valid"
+                            If (AddMonthwiseDeviceLogs(DeviceId, strDeviceLogsString, bDirtyHeader, False, SplitText(2).ToString, strWebConfigPath, strErrorFilePath, ObjMasterSettings1, MasterId)) Then
+                                If (bDirtyHeader) Then
+                                    If (Not UpdateDeviceTransactionStamp(SplitText(2).ToString, strTransactionStamp, strWebConfigPath)) Then
+                                    End If
                                 End If
+                                ServiceManagement.DeleteTransaction(CInt(dsDeviceLogs.Tables(0).Rows(intCount)("DeviceTransactionId")), strWebConfigPath)
                             End If
+                        Else
+                            ValidDevice = "W-Error"
                             ServiceManagement.DeleteTransaction(CInt(dsDeviceLogs.Tables(0).Rows(intCount)("DeviceTransactionId")), strWebConfigPath)
                         End If
+                        Try
+                            ServiceManagement.UpdateDeviceValidActivationStaus(SplitText(2).ToString, ValidDevice, strWebConfigPath)
+                        Catch ex As Exception
+                        End Try
                     Else
-                        ValidDevice = "W-Error"
                         ServiceManagement.DeleteTransaction(CInt(dsDeviceLogs.Tables(0).Rows(intCount)("DeviceTransactionId")), strWebConfigPath)
-                    End If
-                    Try
-                        ServiceManagement.UpdateDeviceValidActivationStaus(SplitText(2).ToString, ValidDevice, strWebConfigPath)
-                    Catch ex As Exception
-                    End Try
-                Else
-                    ServiceManagement.DeleteTransaction(CInt(dsDeviceLogs.Tables(0).Rows(intCount)("DeviceTransactionId")), strWebConfigPath)
 
-                End If
-                strDeviceLogsString = Nothing
+                    End If
+                    strDeviceLogsString = Nothing
+                Catch ex As Exception
+                End Try
             Next intCount
         Catch ex As Exception
         End Try
@@ -176,56 +179,59 @@ Public Class global_asax
 
             'Export Device Operations
             For intUserCount = 0 To dsDeviceOperationLogs.Tables(0).Rows.Count - 1
+                Try
 
-                Dim DeviceCount As Integer = 0
-                Dim EmployeeCount As Integer = 0
-                Dim objErrorObjCount As New ErrorObj()
-                ServiceManagement.getEmployeeAndDeviceCount(EmployeeCount, DeviceCount, objErrorObjCount, strWebConfigPath)
-                Dim MasterSettings_EmployeeCount As Integer = ObjMasterSettings1.LEmployees
-                Dim bdirtyUserTransfer As Boolean = False
-                If ((DeviceCount > ObjMasterSettings1.LDevices) Or (EmployeeCount > MasterSettings_EmployeeCount)) Then
-                    If (DeviceCount >= 990) Then
-                    Else
-                        bdirtyUserTransfer = True
+                    Dim DeviceCount As Integer = 0
+                    Dim EmployeeCount As Integer = 0
+                    Dim objErrorObjCount As New ErrorObj()
+                    ServiceManagement.getEmployeeAndDeviceCount(EmployeeCount, DeviceCount, objErrorObjCount, strWebConfigPath)
+                    Dim MasterSettings_EmployeeCount As Integer = ObjMasterSettings1.LEmployees
+                    Dim bdirtyUserTransfer As Boolean = False
+                    If ((DeviceCount > ObjMasterSettings1.LDevices) Or (EmployeeCount > MasterSettings_EmployeeCount)) Then
+                        If (DeviceCount >= 990) Then
+                        Else
+                            bdirtyUserTransfer = True
+                        End If
+
                     End If
 
-                End If
-
-                strDeviceCommandid = CType(dsDeviceOperationLogs.Tables(0).Rows(intUserCount)("DeviceUserName"), String)
-                strDeviceCommand = CType(dsDeviceOperationLogs.Tables(0).Rows(intUserCount)("DeviceUserData"), String)
-                Dim SplitText() As String = strDeviceCommandid.Split("_")
-                Dim strTransactionStamp = SplitText(1).ToString
-                Dim DeviceId As Integer = 0
-                Dim MasterId As Integer = 0
-                Dim FaceDeviceType As String = ""
-                Dim ValidActivatedDevice As Boolean = False
-                Dim ValidDevice As String = ""
-                If CheckDeviceExists(SplitText(2).ToString, DeviceId, strWebConfigPath, strErrorFilePath, MasterId, FaceDeviceType, ValidActivatedDevice) Then
-                    If ValidActivatedDevice Then
-                        ValidDevice = "Valid"
-                        If Not AddDeviceOperationLogs(strDeviceCommand, SplitText(2).ToString, strWebConfigPath, strErrorFilePath) Then
-                        End If
-                        If (bdirtyUserTransfer = False) Then
-                            If ExecuteOperation(SplitText(2).ToString, strDeviceCommand, strWebConfigPath, strErrorFilePath, DeviceId, MasterId, FaceDeviceType) Then
-                                ServiceManagement.DeleteUser(CInt(dsDeviceOperationLogs.Tables(0).Rows(intUserCount)("DeviceUserId")), strWebConfigPath)
+                    strDeviceCommandid = CType(dsDeviceOperationLogs.Tables(0).Rows(intUserCount)("DeviceUserName"), String)
+                    strDeviceCommand = CType(dsDeviceOperationLogs.Tables(0).Rows(intUserCount)("DeviceUserData"), String)
+                    Dim SplitText() As String = strDeviceCommandid.Split("_")
+                    Dim strTransactionStamp = SplitText(1).ToString
+                    Dim DeviceId As Integer = 0
+                    Dim MasterId As Integer = 0
+                    Dim FaceDeviceType As String = ""
+                    Dim ValidActivatedDevice As Boolean = False
+                    Dim ValidDevice As String = ""
+                    If CheckDeviceExists(SplitText(2).ToString, DeviceId, strWebConfigPath, strErrorFilePath, MasterId, FaceDeviceType, ValidActivatedDevice) Then
+                        If ValidActivatedDevice Then
+                            ValidDevice = "Valid"
+                            If Not AddDeviceOperationLogs(strDeviceCommand, SplitText(2).ToString, strWebConfigPath, strErrorFilePath) Then
                             End If
-                        End If
+                            If (bdirtyUserTransfer = False) Then
+                                If ExecuteOperation(SplitText(2).ToString, strDeviceCommand, strWebConfigPath, strErrorFilePath, DeviceId, MasterId, FaceDeviceType) Then
+                                    ServiceManagement.DeleteUser(CInt(dsDeviceOperationLogs.Tables(0).Rows(intUserCount)("DeviceUserId")), strWebConfigPath)
+                                End If
+                            End If
 
-                        objErrorObj = New ErrorObj()
-                        If UpdateDeviceOpStamp(SplitText(2).ToString, strTransactionStamp, strWebConfigPath) Then
+                            objErrorObj = New ErrorObj()
+                            If UpdateDeviceOpStamp(SplitText(2).ToString, strTransactionStamp, strWebConfigPath) Then
+                            End If
+                        Else
+                            ValidDevice = "W-Error"
+                            ServiceManagement.DeleteUser(CInt(dsDeviceOperationLogs.Tables(0).Rows(intUserCount)("DeviceUserId")), strWebConfigPath)
                         End If
+                        Try
+                            ServiceManagement.UpdateDeviceValidActivationStaus(SplitText(2).ToString, ValidDevice, strWebConfigPath)
+                        Catch ex As Exception
+
+                        End Try
                     Else
-                        ValidDevice = "W-Error"
                         ServiceManagement.DeleteUser(CInt(dsDeviceOperationLogs.Tables(0).Rows(intUserCount)("DeviceUserId")), strWebConfigPath)
                     End If
-                    Try
-                        ServiceManagement.UpdateDeviceValidActivationStaus(SplitText(2).ToString, ValidDevice, strWebConfigPath)
-                    Catch ex As Exception
-
-                    End Try
-                Else
-                    ServiceManagement.DeleteUser(CInt(dsDeviceOperationLogs.Tables(0).Rows(intUserCount)("DeviceUserId")), strWebConfigPath)
-                End If
+                Catch ex As Exception
+                End Try
             Next
         Catch ex As Exception
 
@@ -238,38 +244,41 @@ Public Class global_asax
             dsDeviceAttendancePhoto = New DataSet
             ServiceManagement.GetAttendancePhotoDump(dsDeviceAttendancePhoto, strWebConfigPath)
             For intCountAttendancePhoto = 0 To dsDeviceAttendancePhoto.Tables(0).Rows.Count - 1
-                strAttendancePhotoName = CType(dsDeviceAttendancePhoto.Tables(0).Rows(intCountAttendancePhoto)("AttendancePhotoName"), String)
-                Dim bytAttendancePhotoData() As Byte = CType(dsDeviceAttendancePhoto.Tables(0).Rows(intCountAttendancePhoto)("AttendancePhotoData"), Byte())
-                strAttendancePhotoString = System.Text.Encoding.ASCII.GetString(bytAttendancePhotoData)
-                Dim SplitText() As String = strAttendancePhotoName.Split("_")
+                Try
+                    strAttendancePhotoName = CType(dsDeviceAttendancePhoto.Tables(0).Rows(intCountAttendancePhoto)("AttendancePhotoName"), String)
+                    Dim bytAttendancePhotoData() As Byte = CType(dsDeviceAttendancePhoto.Tables(0).Rows(intCountAttendancePhoto)("AttendancePhotoData"), Byte())
+                    strAttendancePhotoString = System.Text.Encoding.ASCII.GetString(bytAttendancePhotoData)
+                    Dim SplitText() As String = strAttendancePhotoName.Split("_")
 
-                Dim strPhotTransactionStamp = SplitText(0).ToString.ToLower.Replace("photostamp", "")
-                Dim DeviceId As Integer = 0
-                Dim MasterId As Integer = 0
-                Dim FaceDeviceType As String = ""
-                Dim ValidActivatedDevice As Boolean = False
-                Dim ValidDevice As String = ""
-                If CheckDeviceExists(SplitText(1).ToString, DeviceId, strWebConfigPath, strErrorFilePath, MasterId, FaceDeviceType, ValidActivatedDevice) Then
-                    If ValidActivatedDevice Then
-                        ValidDevice = "Valid"
-                        If AddAttendancePhoto(SplitText(1).ToString, strAttendancePhotoString, strWebConfigPath, strErrorFilePath, bytAttendancePhotoData) Then
+                    Dim strPhotTransactionStamp = SplitText(0).ToString.ToLower.Replace("photostamp", "")
+                    Dim DeviceId As Integer = 0
+                    Dim MasterId As Integer = 0
+                    Dim FaceDeviceType As String = ""
+                    Dim ValidActivatedDevice As Boolean = False
+                    Dim ValidDevice As String = ""
+                    If CheckDeviceExists(SplitText(1).ToString, DeviceId, strWebConfigPath, strErrorFilePath, MasterId, FaceDeviceType, ValidActivatedDevice) Then
+                        If ValidActivatedDevice Then
+                            ValidDevice = "Valid"
+                            If AddAttendancePhoto(SplitText(1).ToString, strAttendancePhotoString, strWebConfigPath, strErrorFilePath, bytAttendancePhotoData) Then
+                                ServiceManagement.DeleteAttendancePhoto(CInt(dsDeviceAttendancePhoto.Tables(0).Rows(intCountAttendancePhoto)("AttendancePhotoId")), strWebConfigPath)
+                            End If
+                            objErrorObj = New ErrorObj()
+                            If UpdateDeviceAttendancePhotoStamp(SplitText(1).ToString, strPhotTransactionStamp, strWebConfigPath) Then
+                            End If
+                        Else
+                            ValidDevice = "W-Error"
                             ServiceManagement.DeleteAttendancePhoto(CInt(dsDeviceAttendancePhoto.Tables(0).Rows(intCountAttendancePhoto)("AttendancePhotoId")), strWebConfigPath)
                         End If
-                        objErrorObj = New ErrorObj()
-                        If UpdateDeviceAttendancePhotoStamp(SplitText(1).ToString, strPhotTransactionStamp, strWebConfigPath) Then
-                        End If
+                        Try
+                            ServiceManagement.UpdateDeviceValidActivationStaus(SplitText(1).ToString, ValidDevice, strWebConfigPath)
+                        Catch ex As Exception
+
+                        End Try
                     Else
-                        ValidDevice = "W-Error"
                         ServiceManagement.DeleteAttendancePhoto(CInt(dsDeviceAttendancePhoto.Tables(0).Rows(intCountAttendancePhoto)("AttendancePhotoId")), strWebConfigPath)
                     End If
-                    Try
-                        ServiceManagement.UpdateDeviceValidActivationStaus(SplitText(1).ToString, ValidDevice, strWebConfigPath)
-                    Catch ex As Exception
-
-                    End Try
-                Else
-                    ServiceManagement.DeleteAttendancePhoto(CInt(dsDeviceAttendancePhoto.Tables(0).Rows(intCountAttendancePhoto)("AttendancePhotoId")), strWebConfigPath)
-                End If
+                Catch ex As Exception
+                End Try
             Next
         Catch ex As Exception
 
