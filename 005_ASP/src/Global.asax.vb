@@ -667,7 +667,9 @@ Public Class global_asax
 
                         End Try
                     End If
-                    ErrorOccured(objErrorObj, strSplitChars(nDirtycount) & "/" & strData, SerialNo, sSource, "AddUsers", DirPath)
+                    If ErrorOccured(objErrorObj, strSplitChars(nDirtycount) & "/" & strData, SerialNo, sSource, "AddUsers", DirPath) Then
+                        Return False
+                    End If
                 End If
             Next
         Catch ex As Exception
