@@ -113,6 +113,13 @@ Public Class UploadTests
     End Sub
 
     <Fact>
+    Public Sub AddSlaveShowsTheMastersNameAsText()
+        Dim b = Browser.SignedIn()
+        b.Open("Manage/AddSlaveDevices.aspx?DeviceSName=" & Uri.EscapeDataString("Gate<1") & "&DeviceId=0")
+        Assert.Equal("Gate<1", b.TextOf("lbl_DeviceName"))
+    End Sub
+
+    <Fact>
     Public Sub ViewSlavesListsAndUnlinksASlave()
         Dim master = NewDevice("VM", "", 1)
         Dim slave = NewDevice("VS", "", master)

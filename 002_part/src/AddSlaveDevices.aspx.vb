@@ -31,7 +31,7 @@ Partial Class Manage_AddSlaveDevices
         If (Not Page.IsPostBack) Then
 
 
-            lbl_DeviceName.Text = Request.QueryString("DeviceSName").ToString()
+            lbl_DeviceName.Text = Server.HtmlEncode(Request.QueryString("DeviceSName").ToString())
             hdn_DeviceSName.Value = Request.QueryString("DeviceSName").ToString()
             hdn_DeviceId.Value = Request.QueryString("DeviceId").ToString()
         End If
@@ -91,6 +91,7 @@ Partial Class Manage_AddSlaveDevices
         End If
         For i = 0 To al.Count - 1
             eBioServerLibrary.Manage.DeviceManagement.AddSlaveDevices(al(i), hdn_DeviceId.Value.ToString(), ObjError)
+            If ObjError.Message <> "" Then Exit For
 
             Dim Dv_Employee As New DataView
             Dim strEmployees As String
