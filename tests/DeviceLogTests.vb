@@ -67,12 +67,16 @@ Public Class DeviceLogTests
     End Sub
 
     <Fact>
-    Public Sub LogListRefusesShortYearAndEmptiesForAMonthWithoutLogs()
+    Public Sub LogListRefusesShortOrNonNumericYearAndEmptiesForAMonthWithoutLogs()
         Dim d = AddDevice("Y")
         AddLog(d, "jan", #1/15/2093 7:00:00 AM#, "0", "1")
         Dim b = ShowLogs("2093", "1", "0", "1", "31")
         Assert.NotNull(RowOf(b, "jan"))
         ShowLogs("209", "1", "0", "1", "31", b)
+        Assert.Equal("Please enter valid year", b.TextOf("lblError"))
+        ShowLogs("abcd", "2", "0", "1", "28", b)
+        Assert.Equal("Please enter valid year", b.TextOf("lblError"))
+        b.PostBack("txtYear", "abcd", "btnLogsWithTemp", "Logs with temperature and mask")
         Assert.Equal("Please enter valid year", b.TextOf("lblError"))
         ShowLogs("2093", "2", "0", "1", "28", b)
         Assert.Equal("", b.TextOf("lblError"))

@@ -94,17 +94,19 @@ Partial Class Manage_DeviceLogList
 
     Private Sub LoadVerificationMode()
 
-        ' Assigns a new dictionary instead of clearing the shared one, so a request already
-        ' holding the old one still reads a full copy.
-        dictVerifyMode = New Dictionary(Of String, String)
-        eBioServerLibrary.Manage.DeviceManagement.GetVerificationMode(dictVerifyMode)
+        ' Fills a new dictionary and only then shares it, so no request reads one that is still
+        ' being filled, and a request already holding the old one still reads a full copy.
+        Dim dictLoaded As New Dictionary(Of String, String)
+        eBioServerLibrary.Manage.DeviceManagement.GetVerificationMode(dictLoaded)
+        dictVerifyMode = dictLoaded
 
     End Sub
 
     Private Sub LoadAttendanceStates()
 
-        dictAttendanceState = New Dictionary(Of String, String)
-        eBioServerLibrary.Manage.DeviceManagement.GetAttendanceStates(dictAttendanceState)
+        Dim dictLoaded As New Dictionary(Of String, String)
+        eBioServerLibrary.Manage.DeviceManagement.GetAttendanceStates(dictLoaded)
+        dictAttendanceState = dictLoaded
 
     End Sub
 
@@ -137,8 +139,8 @@ Partial Class Manage_DeviceLogList
 
     Private Sub LoadLogs()
 
-        ' The year must have at least 4 characters.
-        If Not Me.txtYear.Text = "" And Me.txtYear.Text.Length > 3 Then
+        ' The year must be four digits, the first not 0.
+        If Not Me.txtYear.Text = "" And Me.txtYear.Text.Length > 3 And Me.txtYear.Text Like "[1-9]###" Then
             Me.lblError.Text = ""
 
             Dim dtFromDate, dtToDate As Date
@@ -164,8 +166,9 @@ Partial Class Manage_DeviceLogList
             Dim objErr As New eBioServerLibrary.Data.Common.ErrorObj
 
             eBioServerLibrary.Manage.DeviceManagement.GetDeviceLogList(dv, Me.ddlMonth.SelectedValue.ToString, Me.txtYear.Text, Me.drp_Devices.SelectedValue.ToString, objErr, Session("DataLimit").ToString, strCriteria)
-            ' On error the grid keeps its previous data and no message is shown.
+            ' On error the grid keeps its previous data and the error is shown.
             If Not objErr.Message = "" Then
+                Me.lblError.Text = Server.HtmlEncode(objErr.Message)
                 Exit Sub
             End If
 
@@ -214,7 +217,11 @@ Partial Class Manage_DeviceLogList
 
         If Me.txtYear.Text = "" Then Me.txtYear.Text = Now().Year.ToString
 
-        AddDates(Me.txtYear.Text, Me.ddlMonth.SelectedValue.ToString)
+        Try
+            AddDates(Me.txtYear.Text, Me.ddlMonth.SelectedValue.ToString)
+        Catch ex As Exception
+            Me.lblError.Text = "Please enter valid year"
+        End Try
 
     End Sub
 
@@ -235,7 +242,7 @@ Partial Class Manage_DeviceLogList
 
     Protected Sub btnLogsWithTemp_Click(sender As Object, e As EventArgs) Handles btnLogsWithTemp.Click
 
-        If Not Me.txtYear.Text = "" And Me.txtYear.Text.Length > 3 Then
+        If Not Me.txtYear.Text = "" And Me.txtYear.Text.Length > 3 And Me.txtYear.Text Like "[1-9]###" Then
             Me.lblError.Text = ""
 
             Dim dtFromDate, dtToDate As Date
