@@ -95,6 +95,10 @@ Partial Class _Default
         'Convert from base 64 to byte Array so that you can get password format(like the one front end sends to backend). After retriving password in right format, 
         'check the user password according to the old cryptography
 
+        If Session("rnumb") Is Nothing OrElse Not Txt_Password.Text.StartsWith(Session("rnumb").ToString, StringComparison.Ordinal) Then
+            lbl_InValidError.Text = "Can't Login, Invalid UserName or Password."
+            Exit Sub
+        End If
         RawPwd = Txt_Password.Text.Remove(0, Session("rnumb").ToString.Length)
         BytePwd = Convert.FromBase64String(RawPwd)
         SPWd = System.Text.Encoding.UTF8.GetString(BytePwd)
