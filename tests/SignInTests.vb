@@ -1,4 +1,6 @@
 Imports System.Net
+Imports System.Text
+Imports System.Text.RegularExpressions
 
 Public Class SignInTests
 
@@ -29,6 +31,21 @@ Public Class SignInTests
         b.SignIn(password:="not-the-password")
         Assert.Equal("Can't Login, Invalid UserName or Password.", b.TextOf("lbl_InValidError"))
         Assert.Equal("/Default.aspx", b.Url)
+    End Sub
+
+    <Fact>
+    Public Sub SignInRefusesPasswordOfAnotherSessionOrNotBase64()
+        Dim other As New Browser
+        other.Open("Default.aspx")
+        Dim otherNonce = Regex.Match(other.Html, "pwd.value = '(\d+)'").Groups(1).Value
+        Dim b As New Browser
+        b.Open("Default.aspx")
+        Dim nonce = Regex.Match(b.Html, "pwd.value = '(\d+)'").Groups(1).Value
+        For Each field In {otherNonce & Convert.ToBase64String(Encoding.UTF8.GetBytes("Admin@123")), nonce & "Admin@123"}
+            b.PostBack("txt_LoginName", "admin", "Txt_Password", field, "txtCaptcha", b.TextOf("Captcha1"), "Btn_Ok", "Login")
+            Assert.Equal("/Default.aspx", b.Url)
+            Assert.Equal("Can't Login, Invalid UserName or Password.", b.TextOf("lbl_InValidError"))
+        Next
     End Sub
 
     <Fact>

@@ -100,7 +100,12 @@ Partial Class _Default
             Exit Sub
         End If
         RawPwd = Txt_Password.Text.Remove(0, Session("rnumb").ToString.Length)
-        BytePwd = Convert.FromBase64String(RawPwd)
+        Try
+            BytePwd = Convert.FromBase64String(RawPwd)
+        Catch ex As FormatException
+            lbl_InValidError.Text = "Can't Login, Invalid UserName or Password."
+            Exit Sub
+        End Try
         SPWd = System.Text.Encoding.UTF8.GetString(BytePwd)
 
         Dim Notify1 As String = ""
