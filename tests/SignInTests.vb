@@ -121,4 +121,17 @@ Public Class SignInTests
         Assert.DoesNotContain("id=""MessageTextBox""", b.Html)
     End Sub
 
+    <Fact>
+    Public Sub ErrorDetailsAreShownToSignedInUsersOnly()
+        Dim visitor As New Browser
+        visitor.Open("Default.aspx")
+        visitor.Open("NoSuchPage.aspx")
+        visitor.PostBack("__EVENTTARGET", "DetailLinkButton")
+        Assert.Equal("The details are shown to signed-in users only.", visitor.TextOf("MessageTextBox").Trim())
+        Dim b = Browser.SignedIn()
+        b.Open("NoSuchPage.aspx")
+        b.PostBack("__EVENTTARGET", "DetailLinkButton")
+        Assert.Contains("Error Message:The file '/NoSuchPage.aspx' does not exist.", b.TextOf("MessageTextBox"))
+    End Sub
+
 End Class

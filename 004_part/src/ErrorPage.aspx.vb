@@ -26,16 +26,18 @@ Partial Class ErrorPage
     End Sub
 
     Protected Sub DetailLinkButton_Click(ByVal sender As Object, ByVal e As EventArgs) Handles DetailLinkButton.Click
-        ' Respond to the click and display the details of the Exception
+        ' Respond to the click and display the details of the Exception to a signed-in user
         If Me.MessagePanel.Visible Then
             Me.MessagePanel.Visible = False
             Me.DetailLinkButton.Text = "Show Details"
         Else
-            If Message.strError IsNot Nothing Then
+            If Message.strError IsNot Nothing AndAlso Session("AuthToken") IsNot Nothing AndAlso Request.Cookies("AuthToken") IsNot Nothing AndAlso Session("AuthToken").ToString().Equals(Request.Cookies("AuthToken").Value) Then
                 MessageTextBox.Text = "Error Caught in Application_Error event" + ControlChars.Lf + _
                   "Error in: " + Request.Url.ToString() + ControlChars.Lf + _
                   ControlChars.Lf + "Error Message:" + Message.strError.ToString() + ControlChars.Lf + ControlChars.Lf + _
                   "Stack Trace:" + Message.strErrorStack.ToString()
+            ElseIf Message.strError IsNot Nothing Then
+                MessageTextBox.Text = "The details are shown to signed-in users only."
             Else
                 MessageTextBox.Text = "There is no exception."
             End If
