@@ -133,6 +133,7 @@ Partial Class _Default
                 End If
 
             Catch ex As Exception
+                ErrorObj.Message = ex.Message
             Finally
                 oWebServ.Dispose()
             End Try
