@@ -8,8 +8,8 @@ Public Class DeviceListTests
     End Function
 
     ''' <summary>A terminal of the test's own, with stamps that the reset commands should zero.</summary>
-    Private Shared Function NewDevice(ByVal location As String, Optional ByVal shortName As String = Nothing) As String
-        Dim sn = Unique("SN")
+    Private Shared Function NewDevice(ByVal location As String, Optional ByVal shortName As String = Nothing, Optional ByVal serialTag As String = "SN") As String
+        Dim sn = Unique(serialTag)
         Db.Query("INSERT INTO Devices (DeviceFName, DeviceSName, SerialNumber, DeviceLocation, IpAddress, TimeOut, TransactionStamp, OpStamp, AttPhotoStamp) " &
             "VALUES (@f, @s, @sn, @l, '10.1.1.1', '60', '55', '66', '77')", "@f", "Gate " & sn, "@s", If(shortName, sn), "@sn", sn, "@l", location)
         Return sn
@@ -36,7 +36,7 @@ Public Class DeviceListTests
     End Function
 
     Private Shared Function Alerted(ByVal b As Browser) As String
-        Return Regex.Match(b.Html, "alert\('([^']*)'\)").Groups(1).Value
+        Return Regex.Unescape(Regex.Match(b.Html, "alert\('([^']*)'\)").Groups(1).Value)
     End Function
 
     Private Shared Sub SaveDevice(ByVal b As Browser, ByVal command As String, ByVal sn As String, ByVal location As String, ByVal deviceId As String)
@@ -148,6 +148,33 @@ Public Class DeviceListTests
         Assert.Equal("Please select atleast one device.", Alerted(b))
         b.PostBack("hidSelectedCommand", "Upload Users To Device", "chkSelected", "on", "btnOk", "OK")
         Assert.Equal("Please select atleast one device.", Alerted(b))
+        Assert.Equal(0, Commands(sn).Rows.Count)
+    End Sub
+
+    <Fact>
+    Public Sub ClearAdminPrivilegeWithoutATickedRowAsksForOne()
+        Dim location = Unique("Admin ")
+        Dim sn = NewDevice(location)
+        Dim b = OpenAt(location)
+        b.PostBack("__EVENTTARGET", "A1")
+        Assert.Equal("Please select atleast one device.", Alerted(b))
+        Assert.Equal(0, Commands(sn).Rows.Count)
+    End Sub
+
+    <Fact>
+    Public Sub RefusedCommandsNameTheTerminalInTheAlert()
+        Dim location = Unique("Refused ")
+        Dim name = Unique("Gate"), sn = NewDevice(location, name, "Refused'")
+        Dim b = OpenAt(location)
+        Db.Query("ALTER TABLE DeviceCommands ADD CONSTRAINT refused CHECK (SerialNumber NOT LIKE 'Refused%') NOT VALID")
+        Try
+            b.PostBack("hidSelectedCommand", "Clear Logs From Device", "chkSelected", "on", "grid_Devices$sel", RowOf(b, name), "btnOk", "OK")
+            Assert.Equal(sn & " Error occured to add command for these serialnumber.", Alerted(b))
+            b.PostBack("hidSelectedCommand", "Enroll User FP", "txtDeviceCode", "1001", "txtFingerId", "6", "grid_Devices$sel", RowOf(b, name), "btnEnrollOk", "OK")
+            Assert.Equal(sn & " Error occured to add command for these serialnumber.", Alerted(b))
+        Finally
+            Db.Query("ALTER TABLE DeviceCommands DROP CONSTRAINT refused")
+        End Try
         Assert.Equal(0, Commands(sn).Rows.Count)
     End Sub
 

@@ -575,7 +575,7 @@ Public Class Manage_DeviceList
     End Sub
     ''' <summary>
     ''' An empty message means success, and the fixed success text is shown instead. The text goes
-    ''' inside a single-quoted JavaScript alert.
+    ''' inside a single-quoted JavaScript alert, encoded as a JavaScript string.
     ''' </summary>
     Sub ShowMessage(ByVal objErrorObj As eBioServerLibrary.Data.Common.ErrorObj)
         Dim strMessage As String
@@ -585,7 +585,7 @@ Public Class Manage_DeviceList
         Else
             strMessage = objErrorObj.Message
         End If
-        Dim strSql As String = "<script language=JavaScript> alert('" & strMessage & "'); </script>"
+        Dim strSql As String = "<script language=JavaScript> alert('" & HttpUtility.JavaScriptStringEncode(strMessage) & "'); </script>"
         ' Startup scripts are keyed, and a second registration under "regJSval" in the same
         ' request is ignored. Only the first message of a postback appears.
         Page.RegisterStartupScript("regJSval", strSql)
@@ -616,8 +616,8 @@ Public Class Manage_DeviceList
         PopulateDataGrid()
     End Sub
     ''' <summary>
-    ''' Only the first selected record gets this command, and at least one record must be selected
-    ''' for the index to exist. The command text is empty; only Title and Type identify it.
+    ''' Only the first selected record gets this command. With none selected, nothing is queued and
+    ''' the message asks for a device. The command text is empty; only Title and Type identify it.
     ''' </summary>
     Public Sub ClearAdminPrivilege(ByRef objErrorObj As eBioServerLibrary.Data.Common.ErrorObj)
         Dim strTitle As String
@@ -626,6 +626,10 @@ Public Class Manage_DeviceList
         ' same fixed string for every command queued from this page.
         Dim strCommandDate As String = (Now.ToString("yyyy-MM-dd HH:mm"))
         Dim strCommandTime As String = "1900-01-01"
+        If Me.grid_Devices.SelectedRecords.Count = 0 Then
+            objErrorObj.Message = "Please select atleast one device."
+            Exit Sub
+        End If
         Dim strSerialNumber As String = CType(Me.grid_Devices.SelectedRecords(0), Hashtable)("SerialNumber")
         strTitle = "Clear Admin Privilege"
         objDeviceCommand.Title = strTitle
@@ -1489,6 +1493,7 @@ Public Class Manage_DeviceList
             DeviceManagement.AddDeviceCommand(strSerialNumber, objDeviceCommand, strCommandDate, strCommandTime, objCommandErrorObj)
             If objCommandErrorObj.Message <> "" Then
                 strError = strError + strSerialNumber
+                objErrorObj.Message = strError + " Error occured to add command for these serialnumber."
             End If
             ShowMessage(objErrorObj)
             Me.txtDeviceCode.Text = ""
