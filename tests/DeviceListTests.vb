@@ -218,6 +218,17 @@ Public Class DeviceListTests
     End Sub
 
     <Fact>
+    Public Sub SettingsWindowRefusesAnEmptyValue()
+        Dim location = Unique("NoIp ")
+        Dim sn = NewDevice(location)
+        Dim b = OpenAt(location)
+        b.PostBack("hdn_DeviceComm", "Ip Address", "txt_ChangeIpAddress", "", "chkSelected1", "on", "grid_Devices$sel", RowOf(b, sn), "btn_SaveChange", "Save")
+        Assert.Equal("Please Enter Ip Address.", Alerted(b))
+        Assert.Equal(0, Commands(sn).Rows.Count)
+        Assert.Equal("10.1.1.1", Db.Scalar("SELECT IpAddress FROM Devices WHERE SerialNumber=@s", "@s", sn))
+    End Sub
+
+    <Fact>
     Public Sub EnrolQueuesEnrollFpOnTheOneTickedTerminal()
         Dim location = Unique("Enrol ")
         Dim sn = NewDevice(location)

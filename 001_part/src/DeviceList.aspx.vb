@@ -899,10 +899,16 @@ Public Class Manage_DeviceList
     ''' hdn_DeviceComm selects which setting the change window applies, and its text must match one
     ''' of these branches. chkSelected1 targets the checked grid rows ("0"), and chkAll1 targets
     ''' every row ("1"). With neither box checked, the preset "Checkbox not selected" message is
-    ''' shown.
+    ''' shown. An empty value is refused before anything is queued or stored.
     ''' </summary>
     Protected Sub btn_SaveChange_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btn_SaveChange.Click
         Dim strError As String = ""
+        If Trim(txt_ChangeIpAddress.Text) = "" Then
+            Dim objErrorObj As New eBioServerLibrary.Data.Common.ErrorObj
+            objErrorObj.Message = "Please Enter " & hdn_DeviceComm.Value & "."
+            ShowMessage(objErrorObj)
+            Exit Sub
+        End If
         If hdn_DeviceComm.Value = "Ip Address" Then
             lbl_ChangeName.Text = "Ip Address"
             Dim objErrorObj As New eBioServerLibrary.Data.Common.ErrorObj
