@@ -527,7 +527,7 @@ Public Class Manage_DeviceList
     End Sub
     ''' <summary>
     ''' The lists hold the selected devices' ids, serials, short names, master ids and face types. Each ends with a
-    ''' trailing comma, for example "3,7,". They are passed to the upload page unencoded.
+    ''' trailing comma, for example "3,7,". Only the short names are URL-encoded.
     ''' </summary>
     Sub btn_UploadUsersToDevice_onserverclick(ByVal sender As Object, ByVal e As EventArgs)
 
@@ -542,7 +542,7 @@ Public Class Manage_DeviceList
             For Each htRecord In grid_Devices.SelectedRecords
                 strDeviceIds = strDeviceIds + htRecord("DeviceId") + ","
                 strSerialNumbers = strSerialNumbers + htRecord("SerialNumber") + ","
-                strDevices = strDevices + htRecord("DeviceSName") + ","
+                strDevices = strDevices + HttpUtility.UrlEncode(htRecord("DeviceSName")) + ","
                 strMasterIds = strMasterIds + htRecord("MasterId") + ","
                 strDeviceFaceTypes = strDeviceFaceTypes + htRecord("FaceDeviceType") + ","
             Next
@@ -1074,7 +1074,7 @@ Public Class Manage_DeviceList
             For Each htRecord In grid_Devices.SelectedRecords
                 strDeviceIds = strDeviceIds + htRecord("DeviceId") + ","
                 strSerialNumbers = strSerialNumbers + htRecord("SerialNumber") + ","
-                strDevices = strDevices + htRecord("DeviceSName") + ","
+                strDevices = strDevices + HttpUtility.UrlEncode(htRecord("DeviceSName")) + ","
             Next
             ' The block page receives CommandType "Block" from this button.
             Dim strUploadScreen As String = "BlockUnblockUsersFromDevice.aspx?DeviceId=" & strDeviceIds & "&SerialNumber=" & strSerialNumbers & "&DeviceName=" & strDevices & "&CommandType=" & "Block"
@@ -1091,7 +1091,7 @@ Public Class Manage_DeviceList
             For Each htRecord In grid_Devices.SelectedRecords
                 strDeviceIds = strDeviceIds + htRecord("DeviceId") + ","
                 strSerialNumbers = strSerialNumbers + htRecord("SerialNumber") + ","
-                strDevices = strDevices + htRecord("DeviceSName") + ","
+                strDevices = strDevices + HttpUtility.UrlEncode(htRecord("DeviceSName")) + ","
             Next
             ' This button sends CommandType "Unblock", with a lower-case b.
             Dim strUploadScreen As String = "BlockUnblockUsersFromDevice.aspx?DeviceId=" & strDeviceIds & "&SerialNumber=" & strSerialNumbers & "&DeviceName=" & strDevices & "&CommandType=" & "Unblock"
@@ -1109,7 +1109,7 @@ Public Class Manage_DeviceList
             For Each htRecord In grid_Devices.SelectedRecords
                 strDeviceIds = strDeviceIds + htRecord("DeviceId") + ","
                 strSerialNumbers = strSerialNumbers + htRecord("SerialNumber") + ","
-                strDevices = strDevices + htRecord("DeviceSName") + ","
+                strDevices = strDevices + HttpUtility.UrlEncode(htRecord("DeviceSName")) + ","
                 strMasterIds = strMasterIds + htRecord("MasterId") + ","
             Next
             Dim strUploadScreen As String = "DeleteUsersFromDevice.aspx?DeviceId=" & strDeviceIds & "&SerialNumber=" & strSerialNumbers & "&DeviceName=" & strDevices & "&MasterId=" & strMasterIds
@@ -1256,7 +1256,8 @@ Public Class Manage_DeviceList
                 Exit Sub
             End If
             ' Each list ends with a trailing comma. For example, devices 3 and 7 give
-            ' DeviceId=3,7,. The values are joined into the query string as they are.
+            ' DeviceId=3,7,. The values are joined into the query string as they are, the
+            ' short names URL-encoded.
             Dim strUploadScreen As String = "UploadUsersToDevice.aspx?DeviceId=" & strDeviceIds & "&SerialNumber=" & strSerialNumbers & "&DeviceName=" & strDevices & "&MasterId=" & strMasterIds & "&DeviceFaceType=" & strDeviceFaceTypes
             Response.Redirect(strUploadScreen)
 
@@ -1850,7 +1851,7 @@ Public Class Manage_DeviceList
                     drDevice = dtTempDevices.Rows.Find(strSerialNumber)
                     strDeviceIds = strDeviceIds & drDevice("DeviceId") & ","
                     strSerialNumbrs = strSerialNumbrs + strSerialNumber + ","
-                    strDevices = strDevices & drDevice("DeviceSName") & ","
+                    strDevices = strDevices & HttpUtility.UrlEncode(drDevice("DeviceSName")) & ","
                     strMasterIds = strMasterIds & drDevice("MasterId") & ","
                     strDeviceFaceTypes = strDeviceFaceTypes & drDevice("FaceDeviceType") & ","
 
@@ -1867,7 +1868,7 @@ Public Class Manage_DeviceList
                 drDevice = dtTempDevices.Rows.Find(strSerialNumber)
                 strDeviceIds = strDeviceIds & drDevice("DeviceId") & ","
                 strSerialNumbrs = strSerialNumbrs + strSerialNumber + ","
-                strDevices = strDevices & drDevice("DeviceSName") & ","
+                strDevices = strDevices & HttpUtility.UrlEncode(drDevice("DeviceSName")) & ","
                 strDeviceFaceTypes = strDeviceFaceTypes & drDevice("FaceDeviceType") & ","
                 strMasterIds = strMasterIds & drDevice("MasterId") & ","
             Next
@@ -1897,7 +1898,7 @@ Public Class Manage_DeviceList
                     drDevice = dtTempDevices.Rows.Find(strSerialNumber)
                     strDeviceIds = strDeviceIds & drDevice("DeviceId") & ","
                     strSerialNumbrs = strSerialNumbrs + strSerialNumber + ","
-                    strDevices = strDevices & drDevice("DeviceSName") & ","
+                    strDevices = strDevices & HttpUtility.UrlEncode(drDevice("DeviceSName")) & ","
                     strMasterIds = strMasterIds & drDevice("MasterId") & ","
 
                 Next
@@ -1913,7 +1914,7 @@ Public Class Manage_DeviceList
                 drDevice = dtTempDevices.Rows.Find(strSerialNumber)
                 strDeviceIds = strDeviceIds & drDevice("DeviceId") & ","
                 strSerialNumbrs = strSerialNumbrs + strSerialNumber + ","
-                strDevices = strDevices & drDevice("DeviceSName") & ","
+                strDevices = strDevices & HttpUtility.UrlEncode(drDevice("DeviceSName")) & ","
                 strMasterIds = strMasterIds & drDevice("MasterId") & ","
             Next
 
