@@ -52,6 +52,22 @@ Public Class UploadTests
     End Sub
 
     <Fact>
+    Public Sub UploadQueuesEveryTickedTemplateKind()
+        Dim dev = NewDevice("UK")
+        Dim id = NewEmployee("K")
+        Db.Query("INSERT INTO EmployeesBio (EmployeeId, BioId, BioType, Bio, BioVersion) VALUES (@id, 2, 'Palm', 'PALMTMPL', '10.0'), (@id, 3, 'Face', @b, '9')",
+            "@id", id, "@b", Encryption64.Encrypt("FACETMPL", "YOUR_ENCRYPTION_KEY"))
+        Dim b = Browser.SignedIn()
+        b.Open("Manage/UploadUsersToDevice.aspx?DeviceId=" & dev & ",&SerialNumber=UK" & Tag & ",&DeviceName=k,&MasterId=0,&DeviceFaceType=,")
+        b.PostBack("Dg_Employees$sel", RowOf(b, "Dg_Employees", "K" & Tag), "chk_FingerPrints", "on", "chk_Palms", "on", "chk_Face", "on", "btn_Upload", "Upload")
+        Dim queued = Commands("UK")
+        Assert.Equal(4, queued.Length)
+        Assert.Contains("TMP=FPTMPL", queued(1))
+        Assert.Contains("Tmp=PALMTMPL", queued(2))
+        Assert.Contains("TMP=FACETMPL", queued(3))
+    End Sub
+
+    <Fact>
     Public Sub FaceStoredByTheBackgroundReachesMasterAndSlave()
         Dim master = NewDevice("FM", "", 1)
         NewDevice("FS", "", master)

@@ -640,17 +640,16 @@ Partial Class Manage_UploadUsersToDevice
 
                 sSelectedItemCodes = " EmployeeId in (" & sSelectedItemCodes & ")"
 
-                ' Only one BioType clause is added. Fingerprints take precedence over palms and
-                ' palms over face, even when several boxes are checked. The per-type loops in
+                ' The BioType clause names every checked template type. The per-type loops in
                 ' UploadUsers then filter the loaded rows again by their own BioType.
                 If chk_FingerPrints.Checked = True Then
 
-                    sSelectedItemCodes = sSelectedItemCodes + " and BioType = 'Fingerprint'"
+                    sSelectedItemCodes = sSelectedItemCodes + " and BioType in ('Fingerprint'" + If(chk_Palms.Checked, ",'Palm'", "") + If(chk_Face.Checked, ",'Face'", "") + ")"
 
 
                 ElseIf chk_Palms.Checked = True Then
 
-                    sSelectedItemCodes = sSelectedItemCodes + " and BioType = 'Palm'"
+                    sSelectedItemCodes = sSelectedItemCodes + " and BioType in ('Palm'" + If(chk_Face.Checked, ",'Face'", "") + ")"
 
                 ElseIf chk_Face.Checked = True Then
 
