@@ -874,7 +874,7 @@ Partial Class Manage_UploadUsersToDevice
     ''' later success message is not shown.
     ''' </summary>
     Public Sub ShowMessage(ByVal Msg As String)
-        Dim strScript As String = "<script language=JavaScript> alert('" + Msg + "'); </script>"
+        Dim strScript As String = "<script language=JavaScript> alert('" + HttpUtility.JavaScriptStringEncode(Msg) + "'); </script>"
         Me.Page.RegisterStartupScript("regJSval", strScript)
     End Sub
 

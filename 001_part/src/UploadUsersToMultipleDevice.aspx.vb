@@ -445,7 +445,7 @@ Public Class Manage_UploadUsersToMultipleDevice
 
         ' Every message registers under the same key "regJSval", and a key registered again keeps
         ' the first script. Only the first message raised in a postback is shown.
-        Dim strMsg As String = "<script language=JavaScript> alert('" & Msg & "'); </script>"
+        Dim strMsg As String = "<script language=JavaScript> alert('" & HttpUtility.JavaScriptStringEncode(Msg) & "'); </script>"
 
         Page.RegisterStartupScript("regJSval", strMsg)
 
