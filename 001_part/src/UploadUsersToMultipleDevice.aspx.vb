@@ -248,7 +248,7 @@ Public Class Manage_UploadUsersToMultipleDevice
                     filterStr = filterStr + " and BioType = 'Fingerprint'"
                 ElseIf chk_Palms.Checked Then
                     filterStr = filterStr + " and BioType = 'Palm'"
-                ElseIf chk_Palms.Checked Then
+                ElseIf chk_Face.Checked Then
                     filterStr = filterStr + " and BioType = 'Face'"
                 End If
             End If
