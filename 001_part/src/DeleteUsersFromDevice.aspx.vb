@@ -180,6 +180,7 @@ Public Class Manage_DeleteUsersFromDevice
                             eBioServerLibrary.Manage.DeviceManagement.AddDeviceCommand(slaveMAC, objComand, DateAdded, DummyDate, ErrorObj)
 
                         Next
+                        If (ErrorObj.Message <> "") Then ShowMessage(ErrorObj.Message)
                     End If
 
                 End If

@@ -132,8 +132,8 @@ Partial Class Manage_UploadUsersToDevice
         End With
 
         ' If CDate fails on either date, the exception is raised before the assignment, so the
-        ' command gets no Expires field at all and the error is swallowed. An empty rule is not
-        ' "0", so it also takes this path.
+        ' command gets no Expires field at all and the error is shown. An empty rule is not "0",
+        ' so it also takes this path.
         Try
             If DeviceExpiryRule <> "0" Then
                 With DC
@@ -148,7 +148,7 @@ Partial Class Manage_UploadUsersToDevice
             End If
 
         Catch ex As Exception
-
+            ShowMessage(ex.Message)
         End Try
 
         With DC
@@ -682,6 +682,10 @@ Partial Class Manage_UploadUsersToDevice
         ' Bio rows are loaded only when a template box is checked. Otherwise the view has no Table
         ' and the template section below is skipped.
         If chk_FingerPrints.Checked = True Or chk_Palms.Checked = True Or chk_Face.Checked = True Then EmployeeManagement.GetEmployeeBioWithFilterExperession(dvSelectedEmployees, FilterExpression, Err)
+        If Err.Message <> "" Then
+            ShowMessage(Err.Message)
+            Exit Sub
+        End If
 
 
         Grpct = 0

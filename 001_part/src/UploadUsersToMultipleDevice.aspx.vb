@@ -472,7 +472,7 @@ Public Class Manage_UploadUsersToMultipleDevice
 
         objDeviceCmd.DeviceCommand = "C:UniqueId:DATA USER PIN=" + UserPin + vbTab + "Name=" + UserName + vbTab + "Pri=" + Privilege + vbTab + "Passwd=" + Password + vbTab + "Card=" + HexString + vbTab + "Grp=" + UserGroup + vbTab + "Verify=" + Me.ddl_Verification.SelectedValue
         ' The expiry text is built in one expression. If either date fails CDate, the exception is
-        ' swallowed and no Expires field is appended at all.
+        ' shown and no Expires field is appended at all.
         Try
             ' For any rule other than "0", both dates go out as yyyy-MM-dd. Rule "0" sends only
             ' "Expires=0".
@@ -483,7 +483,7 @@ Public Class Manage_UploadUsersToMultipleDevice
                 objDeviceCmd.DeviceCommand = objDeviceCmd.DeviceCommand + vbTab + "Expires=" + DeviceExpiryRule
             End If
         Catch ex As Exception
-
+            Me.ShowMessage(ex.Message)
         End Try
 
         objDeviceCmd.DeviceCommand = objDeviceCmd.DeviceCommand + vbLf
