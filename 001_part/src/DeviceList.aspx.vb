@@ -527,7 +527,7 @@ Public Class Manage_DeviceList
     End Sub
     ''' <summary>
     ''' The lists hold the selected devices' ids, serials, short names, master ids and face types. Each ends with a
-    ''' trailing comma, for example "3,7,". They are passed to the upload page unencoded.
+    ''' trailing comma, for example "3,7,". Only the short names are URL-encoded.
     ''' </summary>
     Sub btn_UploadUsersToDevice_onserverclick(ByVal sender As Object, ByVal e As EventArgs)
 
@@ -542,7 +542,7 @@ Public Class Manage_DeviceList
             For Each htRecord In grid_Devices.SelectedRecords
                 strDeviceIds = strDeviceIds + htRecord("DeviceId") + ","
                 strSerialNumbers = strSerialNumbers + htRecord("SerialNumber") + ","
-                strDevices = strDevices + htRecord("DeviceSName") + ","
+                strDevices = strDevices + HttpUtility.UrlEncode(htRecord("DeviceSName")) + ","
                 strMasterIds = strMasterIds + htRecord("MasterId") + ","
                 strDeviceFaceTypes = strDeviceFaceTypes + htRecord("FaceDeviceType") + ","
             Next
@@ -575,7 +575,7 @@ Public Class Manage_DeviceList
     End Sub
     ''' <summary>
     ''' An empty message means success, and the fixed success text is shown instead. The text goes
-    ''' inside a single-quoted JavaScript alert.
+    ''' inside a single-quoted JavaScript alert, encoded as a JavaScript string.
     ''' </summary>
     Sub ShowMessage(ByVal objErrorObj As eBioServerLibrary.Data.Common.ErrorObj)
         Dim strMessage As String
@@ -585,7 +585,7 @@ Public Class Manage_DeviceList
         Else
             strMessage = objErrorObj.Message
         End If
-        Dim strSql As String = "<script language=JavaScript> alert('" & strMessage & "'); </script>"
+        Dim strSql As String = "<script language=JavaScript> alert('" & HttpUtility.JavaScriptStringEncode(strMessage) & "'); </script>"
         ' Startup scripts are keyed, and a second registration under "regJSval" in the same
         ' request is ignored. Only the first message of a postback appears.
         Page.RegisterStartupScript("regJSval", strSql)
@@ -616,8 +616,8 @@ Public Class Manage_DeviceList
         PopulateDataGrid()
     End Sub
     ''' <summary>
-    ''' Only the first selected record gets this command, and at least one record must be selected
-    ''' for the index to exist. The command text is empty; only Title and Type identify it.
+    ''' Only the first selected record gets this command. With none selected, nothing is queued and
+    ''' the message asks for a device. The command text is empty; only Title and Type identify it.
     ''' </summary>
     Public Sub ClearAdminPrivilege(ByRef objErrorObj As eBioServerLibrary.Data.Common.ErrorObj)
         Dim strTitle As String
@@ -626,6 +626,10 @@ Public Class Manage_DeviceList
         ' same fixed string for every command queued from this page.
         Dim strCommandDate As String = (Now.ToString("yyyy-MM-dd HH:mm"))
         Dim strCommandTime As String = "1900-01-01"
+        If Me.grid_Devices.SelectedRecords.Count = 0 Then
+            objErrorObj.Message = "Please select atleast one device."
+            Exit Sub
+        End If
         Dim strSerialNumber As String = CType(Me.grid_Devices.SelectedRecords(0), Hashtable)("SerialNumber")
         strTitle = "Clear Admin Privilege"
         objDeviceCommand.Title = strTitle
@@ -895,10 +899,16 @@ Public Class Manage_DeviceList
     ''' hdn_DeviceComm selects which setting the change window applies, and its text must match one
     ''' of these branches. chkSelected1 targets the checked grid rows ("0"), and chkAll1 targets
     ''' every row ("1"). With neither box checked, the preset "Checkbox not selected" message is
-    ''' shown.
+    ''' shown. An empty value is refused before anything is queued or stored.
     ''' </summary>
     Protected Sub btn_SaveChange_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btn_SaveChange.Click
         Dim strError As String = ""
+        If Trim(txt_ChangeIpAddress.Text) = "" Then
+            Dim objErrorObj As New eBioServerLibrary.Data.Common.ErrorObj
+            objErrorObj.Message = "Please Enter " & hdn_DeviceComm.Value & "."
+            ShowMessage(objErrorObj)
+            Exit Sub
+        End If
         If hdn_DeviceComm.Value = "Ip Address" Then
             lbl_ChangeName.Text = "Ip Address"
             Dim objErrorObj As New eBioServerLibrary.Data.Common.ErrorObj
@@ -1064,7 +1074,7 @@ Public Class Manage_DeviceList
             For Each htRecord In grid_Devices.SelectedRecords
                 strDeviceIds = strDeviceIds + htRecord("DeviceId") + ","
                 strSerialNumbers = strSerialNumbers + htRecord("SerialNumber") + ","
-                strDevices = strDevices + htRecord("DeviceSName") + ","
+                strDevices = strDevices + HttpUtility.UrlEncode(htRecord("DeviceSName")) + ","
             Next
             ' The block page receives CommandType "Block" from this button.
             Dim strUploadScreen As String = "BlockUnblockUsersFromDevice.aspx?DeviceId=" & strDeviceIds & "&SerialNumber=" & strSerialNumbers & "&DeviceName=" & strDevices & "&CommandType=" & "Block"
@@ -1081,7 +1091,7 @@ Public Class Manage_DeviceList
             For Each htRecord In grid_Devices.SelectedRecords
                 strDeviceIds = strDeviceIds + htRecord("DeviceId") + ","
                 strSerialNumbers = strSerialNumbers + htRecord("SerialNumber") + ","
-                strDevices = strDevices + htRecord("DeviceSName") + ","
+                strDevices = strDevices + HttpUtility.UrlEncode(htRecord("DeviceSName")) + ","
             Next
             ' This button sends CommandType "Unblock", with a lower-case b.
             Dim strUploadScreen As String = "BlockUnblockUsersFromDevice.aspx?DeviceId=" & strDeviceIds & "&SerialNumber=" & strSerialNumbers & "&DeviceName=" & strDevices & "&CommandType=" & "Unblock"
@@ -1099,7 +1109,7 @@ Public Class Manage_DeviceList
             For Each htRecord In grid_Devices.SelectedRecords
                 strDeviceIds = strDeviceIds + htRecord("DeviceId") + ","
                 strSerialNumbers = strSerialNumbers + htRecord("SerialNumber") + ","
-                strDevices = strDevices + htRecord("DeviceSName") + ","
+                strDevices = strDevices + HttpUtility.UrlEncode(htRecord("DeviceSName")) + ","
                 strMasterIds = strMasterIds + htRecord("MasterId") + ","
             Next
             Dim strUploadScreen As String = "DeleteUsersFromDevice.aspx?DeviceId=" & strDeviceIds & "&SerialNumber=" & strSerialNumbers & "&DeviceName=" & strDevices & "&MasterId=" & strMasterIds
@@ -1246,7 +1256,8 @@ Public Class Manage_DeviceList
                 Exit Sub
             End If
             ' Each list ends with a trailing comma. For example, devices 3 and 7 give
-            ' DeviceId=3,7,. The values are joined into the query string as they are.
+            ' DeviceId=3,7,. The values are joined into the query string as they are, the
+            ' short names URL-encoded.
             Dim strUploadScreen As String = "UploadUsersToDevice.aspx?DeviceId=" & strDeviceIds & "&SerialNumber=" & strSerialNumbers & "&DeviceName=" & strDevices & "&MasterId=" & strMasterIds & "&DeviceFaceType=" & strDeviceFaceTypes
             Response.Redirect(strUploadScreen)
 
@@ -1489,6 +1500,7 @@ Public Class Manage_DeviceList
             DeviceManagement.AddDeviceCommand(strSerialNumber, objDeviceCommand, strCommandDate, strCommandTime, objCommandErrorObj)
             If objCommandErrorObj.Message <> "" Then
                 strError = strError + strSerialNumber
+                objErrorObj.Message = strError + " Error occured to add command for these serialnumber."
             End If
             ShowMessage(objErrorObj)
             Me.txtDeviceCode.Text = ""
@@ -1839,7 +1851,7 @@ Public Class Manage_DeviceList
                     drDevice = dtTempDevices.Rows.Find(strSerialNumber)
                     strDeviceIds = strDeviceIds & drDevice("DeviceId") & ","
                     strSerialNumbrs = strSerialNumbrs + strSerialNumber + ","
-                    strDevices = strDevices & drDevice("DeviceSName") & ","
+                    strDevices = strDevices & HttpUtility.UrlEncode(drDevice("DeviceSName")) & ","
                     strMasterIds = strMasterIds & drDevice("MasterId") & ","
                     strDeviceFaceTypes = strDeviceFaceTypes & drDevice("FaceDeviceType") & ","
 
@@ -1856,7 +1868,7 @@ Public Class Manage_DeviceList
                 drDevice = dtTempDevices.Rows.Find(strSerialNumber)
                 strDeviceIds = strDeviceIds & drDevice("DeviceId") & ","
                 strSerialNumbrs = strSerialNumbrs + strSerialNumber + ","
-                strDevices = strDevices & drDevice("DeviceSName") & ","
+                strDevices = strDevices & HttpUtility.UrlEncode(drDevice("DeviceSName")) & ","
                 strDeviceFaceTypes = strDeviceFaceTypes & drDevice("FaceDeviceType") & ","
                 strMasterIds = strMasterIds & drDevice("MasterId") & ","
             Next
@@ -1886,7 +1898,7 @@ Public Class Manage_DeviceList
                     drDevice = dtTempDevices.Rows.Find(strSerialNumber)
                     strDeviceIds = strDeviceIds & drDevice("DeviceId") & ","
                     strSerialNumbrs = strSerialNumbrs + strSerialNumber + ","
-                    strDevices = strDevices & drDevice("DeviceSName") & ","
+                    strDevices = strDevices & HttpUtility.UrlEncode(drDevice("DeviceSName")) & ","
                     strMasterIds = strMasterIds & drDevice("MasterId") & ","
 
                 Next
@@ -1902,7 +1914,7 @@ Public Class Manage_DeviceList
                 drDevice = dtTempDevices.Rows.Find(strSerialNumber)
                 strDeviceIds = strDeviceIds & drDevice("DeviceId") & ","
                 strSerialNumbrs = strSerialNumbrs + strSerialNumber + ","
-                strDevices = strDevices & drDevice("DeviceSName") & ","
+                strDevices = strDevices & HttpUtility.UrlEncode(drDevice("DeviceSName")) & ","
                 strMasterIds = strMasterIds & drDevice("MasterId") & ","
             Next
 

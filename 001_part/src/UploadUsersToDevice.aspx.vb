@@ -132,8 +132,8 @@ Partial Class Manage_UploadUsersToDevice
         End With
 
         ' If CDate fails on either date, the exception is raised before the assignment, so the
-        ' command gets no Expires field at all and the error is swallowed. An empty rule is not
-        ' "0", so it also takes this path.
+        ' command gets no Expires field at all and the error is shown. An empty rule is not "0",
+        ' so it also takes this path.
         Try
             If DeviceExpiryRule <> "0" Then
                 With DC
@@ -148,7 +148,7 @@ Partial Class Manage_UploadUsersToDevice
             End If
 
         Catch ex As Exception
-
+            ShowMessage(ex.Message)
         End Try
 
         With DC
@@ -640,17 +640,16 @@ Partial Class Manage_UploadUsersToDevice
 
                 sSelectedItemCodes = " EmployeeId in (" & sSelectedItemCodes & ")"
 
-                ' Only one BioType clause is added. Fingerprints take precedence over palms and
-                ' palms over face, even when several boxes are checked. The per-type loops in
+                ' The BioType clause names every checked template type. The per-type loops in
                 ' UploadUsers then filter the loaded rows again by their own BioType.
                 If chk_FingerPrints.Checked = True Then
 
-                    sSelectedItemCodes = sSelectedItemCodes + " and BioType = 'Fingerprint'"
+                    sSelectedItemCodes = sSelectedItemCodes + " and BioType in ('Fingerprint'" + If(chk_Palms.Checked, ",'Palm'", "") + If(chk_Face.Checked, ",'Face'", "") + ")"
 
 
                 ElseIf chk_Palms.Checked = True Then
 
-                    sSelectedItemCodes = sSelectedItemCodes + " and BioType = 'Palm'"
+                    sSelectedItemCodes = sSelectedItemCodes + " and BioType in ('Palm'" + If(chk_Face.Checked, ",'Face'", "") + ")"
 
                 ElseIf chk_Face.Checked = True Then
 
@@ -683,6 +682,10 @@ Partial Class Manage_UploadUsersToDevice
         ' Bio rows are loaded only when a template box is checked. Otherwise the view has no Table
         ' and the template section below is skipped.
         If chk_FingerPrints.Checked = True Or chk_Palms.Checked = True Or chk_Face.Checked = True Then EmployeeManagement.GetEmployeeBioWithFilterExperession(dvSelectedEmployees, FilterExpression, Err)
+        If Err.Message <> "" Then
+            ShowMessage(Err.Message)
+            Exit Sub
+        End If
 
 
         Grpct = 0
@@ -875,7 +878,7 @@ Partial Class Manage_UploadUsersToDevice
     ''' later success message is not shown.
     ''' </summary>
     Public Sub ShowMessage(ByVal Msg As String)
-        Dim strScript As String = "<script language=JavaScript> alert('" + Msg + "'); </script>"
+        Dim strScript As String = "<script language=JavaScript> alert('" + HttpUtility.JavaScriptStringEncode(Msg) + "'); </script>"
         Me.Page.RegisterStartupScript("regJSval", strScript)
     End Sub
 

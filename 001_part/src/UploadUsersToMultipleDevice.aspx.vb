@@ -248,7 +248,7 @@ Public Class Manage_UploadUsersToMultipleDevice
                     filterStr = filterStr + " and BioType = 'Fingerprint'"
                 ElseIf chk_Palms.Checked Then
                     filterStr = filterStr + " and BioType = 'Palm'"
-                ElseIf chk_Palms.Checked Then
+                ElseIf chk_Face.Checked Then
                     filterStr = filterStr + " and BioType = 'Face'"
                 End If
             End If
@@ -445,7 +445,7 @@ Public Class Manage_UploadUsersToMultipleDevice
 
         ' Every message registers under the same key "regJSval", and a key registered again keeps
         ' the first script. Only the first message raised in a postback is shown.
-        Dim strMsg As String = "<script language=JavaScript> alert('" & Msg & "'); </script>"
+        Dim strMsg As String = "<script language=JavaScript> alert('" & HttpUtility.JavaScriptStringEncode(Msg) & "'); </script>"
 
         Page.RegisterStartupScript("regJSval", strMsg)
 
@@ -472,7 +472,7 @@ Public Class Manage_UploadUsersToMultipleDevice
 
         objDeviceCmd.DeviceCommand = "C:UniqueId:DATA USER PIN=" + UserPin + vbTab + "Name=" + UserName + vbTab + "Pri=" + Privilege + vbTab + "Passwd=" + Password + vbTab + "Card=" + HexString + vbTab + "Grp=" + UserGroup + vbTab + "Verify=" + Me.ddl_Verification.SelectedValue
         ' The expiry text is built in one expression. If either date fails CDate, the exception is
-        ' swallowed and no Expires field is appended at all.
+        ' shown and no Expires field is appended at all.
         Try
             ' For any rule other than "0", both dates go out as yyyy-MM-dd. Rule "0" sends only
             ' "Expires=0".
@@ -483,7 +483,7 @@ Public Class Manage_UploadUsersToMultipleDevice
                 objDeviceCmd.DeviceCommand = objDeviceCmd.DeviceCommand + vbTab + "Expires=" + DeviceExpiryRule
             End If
         Catch ex As Exception
-
+            Me.ShowMessage(ex.Message)
         End Try
 
         objDeviceCmd.DeviceCommand = objDeviceCmd.DeviceCommand + vbLf
