@@ -92,6 +92,8 @@ Public Class UploadTests
         Assert.Equal("Please select any employee to upload", Alerted(b))
         b.PostBack("Dg_Employees$sel", RowOf(b, "Dg_Employees", "M" & Tag), "btn_Upload", "Upload")
         Assert.Equal("Please select any device to upload", Alerted(b))
+        ' The terminals grid lists 50 a page in DeviceId order: the new terminal is on its last page.
+        b.PostBack("grid_Devices$page", ((CLng(Db.Scalar("SELECT count(*) FROM Devices")) - 1) \ 50).ToString())
         b.PostBack("Dg_Employees$sel", RowOf(b, "Dg_Employees", "M" & Tag), "grid_Devices$sel", RowOf(b, "grid_Devices", "MD" & Tag), "btn_Upload", "Upload")
         Assert.Equal("Command Added Successfully.", Alerted(b))
         Assert.StartsWith("C:UniqueId:DATA USER PIN=M" & Tag & vbTab & "Name=Ann", Commands("MD").Single())
