@@ -131,6 +131,27 @@ Public Class UploadTests
     End Sub
 
     <Fact>
+    Public Sub AddSlaveReportsAFailedLinkOrAFailedQueue()
+        Dim master = NewDevice("RM")
+        NewDevice("RL")
+        NewDevice("RQ")
+        Db.Query("INSERT INTO DeviceUsers (DeviceId, EmployeeId) VALUES (@d, @e)", "@d", master, "@e", NewEmployee("R"))
+        Dim b = Browser.SignedIn()
+        b.Open("Manage/AddSlaveDevices.aspx?DeviceSName=RM" & Tag & "&DeviceId=" & master)
+        Db.Query("ALTER TABLE Devices ADD CONSTRAINT refused_link CHECK (SerialNumber <> 'RL" & Tag & "' OR MasterId = 0) NOT VALID")
+        Db.Query("ALTER TABLE DeviceCommands ADD CONSTRAINT refused_queue CHECK (SerialNumber <> 'RQ" & Tag & "') NOT VALID")
+        Try
+            For Each slave In {"RL", "RQ"}
+                b.PostBack("Dg_Employees$sel", RowOf(b, "Dg_Employees", slave & Tag), "btn_AddDevice", "Add")
+                Assert.Equal("Error while adding slave devices.You can see by click on Display Error", b.TextOf("lbl_Message"))
+            Next
+        Finally
+            Db.Query("ALTER TABLE Devices DROP CONSTRAINT refused_link")
+            Db.Query("ALTER TABLE DeviceCommands DROP CONSTRAINT refused_queue")
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub AddSlaveShowsTheMastersNameAsText()
         Dim b = Browser.SignedIn()
         b.Open("Manage/AddSlaveDevices.aspx?DeviceSName=" & Uri.EscapeDataString("Gate<1") & "&DeviceId=0")

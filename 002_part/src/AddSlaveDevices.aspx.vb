@@ -120,8 +120,9 @@ Partial Class Manage_AddSlaveDevices
                 End If
                 ' al(i) holds an Object and is converted to Integer implicitly. A non-numeric
                 ' value would throw here.
-                AddEmployeeToDevice(objEmployee, al(i))
+                AddEmployeeToDevice(objEmployee, al(i), ObjError)
             Next
+            If ObjError.Message <> "" Then Exit For
         Next
         If ObjError.Message <> "" Then
             lnk_DisplayError.Enabled = True
@@ -139,9 +140,9 @@ Partial Class Manage_AddSlaveDevices
 
     ''' <summary>
     ''' Commands are queued per device row in this order: the user record first, then all
-    ''' fingerprints, then all faces.
+    ''' fingerprints, then all faces. A failure is reported in objAddError.
     ''' </summary>
-    Sub AddEmployeeToDevice(ByVal objEmployee As eBioServerLibrary.Data.Master.Employee, ByVal DeviceId As Integer)
+    Sub AddEmployeeToDevice(ByVal objEmployee As eBioServerLibrary.Data.Master.Employee, ByVal DeviceId As Integer, ByVal objAddError As eBioServerLibrary.Data.Common.ErrorObj)
         Dim strDeviceCode As String = ""
         Dim strName As String = ""
         Dim Card As String = ""
@@ -175,8 +176,8 @@ Partial Class Manage_AddSlaveDevices
         'Device Dataview
         Dim Dv_Device As New DataView
         eBioServerLibrary.Manage.DeviceManagement.GetDeviceDetails(Dv_Device, ObjError, "", " DeviceId=" & DeviceId & " ")
-        ' An exception anywhere in this block stops the remaining commands for this employee and
-        ' gives no message.
+        ' An exception anywhere in this block stops the remaining commands for this employee, and
+        ' its message is reported.
         Try
             ObjError = New eBioServerLibrary.Data.Common.ErrorObj
             For Each DrvDevice As DataRowView In Dv_Device
@@ -236,11 +237,12 @@ Partial Class Manage_AddSlaveDevices
                             End If
                         Next
                     Catch ex As Exception
+                        objAddError.Message = ex.Message
                     End Try
                 End If
             Next
         Catch ex As Exception
-
+            objAddError.Message = ex.Message
         End Try
     End Sub
 
@@ -287,6 +289,7 @@ Partial Class Manage_AddSlaveDevices
             Cmd1.Title = Cmd1.Type & " " & UserPin
             eBioServerLibrary.Manage.DeviceManagement.AddDeviceCommand(SerialNumber, Cmd1, RequestOn, OperatationBy, ObjError)
             If ObjError.Message <> "" Then
+                Throw New Exception(ObjError.Message)
             End If
         End If
     End Sub
@@ -320,6 +323,7 @@ Partial Class Manage_AddSlaveDevices
             Cmd1.Title = "Add User " & UserPin & " Fingerprint " & FID
             eBioServerLibrary.Manage.DeviceManagement.AddDeviceCommand(SerialNumber, Cmd1, RequestOn, OperatationBy, ObjError)
             If ObjError.Message <> "" Then
+                Throw New Exception(ObjError.Message)
             End If
         End If
     End Sub
@@ -339,6 +343,7 @@ Partial Class Manage_AddSlaveDevices
             Cmd1.Title = "Add User " & UserPin & " Palm " & PalmID
             eBioServerLibrary.Manage.DeviceManagement.AddDeviceCommand(SerialNumber, Cmd1, RequestOn, OperatationBy, ObjError)
             If ObjError.Message <> "" Then
+                Throw New Exception(ObjError.Message)
             End If
         End If
     End Sub
@@ -376,6 +381,7 @@ Partial Class Manage_AddSlaveDevices
                     Cmd1.DeviceFaceBioId = "121"
                     eBioServerLibrary.Manage.DeviceManagement.AddDeviceCommand(SerialNumber, Cmd1, RequestOn, OperatationBy, ObjError)
                     If ObjError.Message <> "" Then
+                        Throw New Exception(ObjError.Message)
                     End If
                 End If
             Else
@@ -383,6 +389,7 @@ Partial Class Manage_AddSlaveDevices
                     Cmd1.Title = "Add User " & UserPin & " Face " & FID
                     eBioServerLibrary.Manage.DeviceManagement.AddDeviceCommand(SerialNumber, Cmd1, RequestOn, OperatationBy, ObjError)
                     If ObjError.Message <> "" Then
+                        Throw New Exception(ObjError.Message)
                     End If
                 End If
             End If
