@@ -129,6 +129,9 @@ Public Class EmployeeTests
         Assert.Equal("t1,t2", ValueOf(b, "fingerTemplate10DB"))
         Assert.Equal("6,7", ValueOf(b, "fingerIdDB"))
         Assert.Equal(1L, Db.Scalar("SELECT count(*) FROM EmployeesBio WHERE EmployeeId=@id AND BioType='Face'", "@id", id))
+        b.PostBack("fingerTemplate10", "[t3,t4]", "fingerId", "[8]", "btn_Save", "Save")
+        Assert.Equal("Finger templates were not saved: each needs a finger id.", b.TextOf("lblResult"))
+        Assert.Equal("6:t1,7:t2", Fingers(id))
     End Sub
 
     <Fact>

@@ -117,6 +117,12 @@ Public Class Manage_RegisterEmployeeFinger
         Dim employeeId As Integer = 0
         Integer.TryParse(Request.QueryString("EmployeeId"), employeeId)
         FilterExp = " EmployeeId=" & employeeId.ToString() & "  and BioType='Fingerprint' "
+        ' Each template needs a whole-number finger id, checked before the stored ones are deleted.
+        Dim bioId As Integer
+        If templates <> "" And templates <> " " AndAlso (arrayBioId.Length < arryTemplates.Length OrElse Not arrayBioId.All(Function(id) Integer.TryParse(id, bioId))) Then
+            lblResult.Text = "Finger templates were not saved: each needs a finger id."
+            Exit Sub
+        End If
         eBioServerLibrary.Manage.DeviceManagement.DeleteEmployeeFingerBioFromWeb(FilterExp, errorObj)
 
         If errorObj.Message <> "" Then
