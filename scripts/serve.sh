@@ -15,7 +15,7 @@ install_missing() {
 }
 
 build() {
-    dotnet build "$ROOT/005_ASP/src/App.vbproj" -nologo -v q -clp:ErrorsOnly
+    dotnet build "$ROOT/web/App.vbproj" -nologo -v q -clp:ErrorsOnly
 }
 
 # start_pg DATADIR PORT: a cluster of its own, created on first use, listening on 127.0.0.1 only.
