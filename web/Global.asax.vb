@@ -53,9 +53,7 @@ Public Class global_asax
         While Not IsNothing(System.Web.HttpRuntime.Cache("eBioService1"))
             Dim strWebConfigPath As String = ""
             Try
-                Dim strDirectory As String = AppDomain.CurrentDomain.BaseDirectory
-                strDirectory = strDirectory.Substring(1, strDirectory.LastIndexOf(Path.DirectorySeparatorChar))
-                strWebConfigPath = AppDomain.CurrentDomain.BaseDirectory & ""
+                strWebConfigPath = AppDomain.CurrentDomain.BaseDirectory
                 ProcessDeviceLogs(strWebConfigPath)
             Catch ex As Exception
             End Try
@@ -70,9 +68,7 @@ Public Class global_asax
         While Not IsNothing(System.Web.HttpRuntime.Cache("eBioServiceWebHook1"))
             Dim strWebConfigPath As String = ""
             Try
-                Dim strDirectory As String = AppDomain.CurrentDomain.BaseDirectory
-                strDirectory = strDirectory.Substring(1, strDirectory.LastIndexOf(Path.DirectorySeparatorChar))
-                strWebConfigPath = AppDomain.CurrentDomain.BaseDirectory & ""
+                strWebConfigPath = AppDomain.CurrentDomain.BaseDirectory
                 ProcessLogsForWebHook(strWebConfigPath)
             Catch ex As Exception
             End Try
@@ -318,7 +314,7 @@ Public Class global_asax
         LoadVerificationMode(strWebConfigPath)
         MasterSettingsManagement.GetMasterSettingsDetails(ObjMasterSettings1, objErrorObj, False)
         Try
-            Dim backMonth As Integer = CInt(ObjMasterSettings1.WebhookBackMonthProcess)
+            Dim backMonth As Integer = ObjMasterSettings1.WebhookBackMonthProcess
             Dim sPassword = ""
             If (ObjMasterSettings1.WebhookEncryptionPassword <> "") Then
                 sPassword = EncryptPassword.getDecryptedPassword(ObjMasterSettings1.WebhookEncryptionPassword)
@@ -644,7 +640,7 @@ Public Class global_asax
                     End Try
                     Dim PrimaryKey As Integer = 0
 
-                    Dim stupcount As Integer = strPrivilege
+                    Dim intPrivilege As Integer = strPrivilege
                     Dim ActualPrivilege As Integer = strPrivilege
                     ServiceManagement.getEmployeeIdbyDeviceCodeForWeb(sSource, t_mCurrentEmployee.DeviceCode, 1, PrimaryKey, objErrorObj, ActualPrivilege, DeviceId, MasterId, "", 0)
                     objErrorObj = New ErrorObj()
@@ -653,9 +649,9 @@ Public Class global_asax
                     ServiceManagement.SaveEmployeeBioForWeb(sSource, PrimaryKey, t_mCurrentEmployee.EmployeeName, strPassword, strCard, strUserGroup, lst, strPrimaryKey, strStatus, objErrorObj, cur, t_mCurrentEmployee.DeviceCode, t_mCurrentEmployee.DeviceExpiryRule.ToString(), t_mCurrentEmployee.DeviceExpirySartDate, t_mCurrentEmployee.DeviceExpiryEndDate, -1)
 
                     Dim iNewPrevilege As Integer = ActualPrivilege
-                    If (stupcount <> ActualPrivilege) Then
-                        strPrivilege = CStr(stupcount)
-                        iNewPrevilege = CInt(strPrivilege)
+                    If (intPrivilege <> ActualPrivilege) Then
+                        strPrivilege = CStr(intPrivilege)
+                        iNewPrevilege = intPrivilege
                         ServiceManagement.SaveEmployeePrivilege(PrimaryKey, strPrivilege, objErrorObj, sSource)
                     End If
                     If (PrimaryKey > 0) Then
@@ -730,7 +726,7 @@ Public Class global_asax
         Dim strPrimaryKey As String = ""
         Dim strStatus = "9"
         Dim strBioData As String = ""
-        Dim strVerifMethod As Integer = 0
+        Dim intTemplateSize As Integer = 0
         Dim strFingerPrintIndex As String = ""
         Dim arrListBioData As ArrayList
         Dim strSplitChars() As String
@@ -755,8 +751,8 @@ Public Class global_asax
                     t_mCurrentEmployee.DeviceCode = Trim(t_mCurrentEmployee.DeviceCode.Replace(Chr(10), ""))
 
                     strFingerPrintIndex = singleuserdetailStr(1).Replace("FID=", "")
-                    strVerifMethod = CInt(singleuserdetailStr(2).Replace("Size=", ""))
-                    If (strVerifMethod < 700) Then
+                    intTemplateSize = CInt(singleuserdetailStr(2).Replace("Size=", ""))
+                    If (intTemplateSize < 700) Then
                         strStatus = "9"
                     Else
                         strStatus = "10"
@@ -766,13 +762,12 @@ Public Class global_asax
 
                     Dim PrimaryKey As Integer = 0
 
-                    Dim stupcount As Integer = strPrivilege
-                    ServiceManagement.getEmployeeIdbyDeviceCodeForWeb(sSource, t_mCurrentEmployee.DeviceCode, 1, PrimaryKey, objErrorObj, stupcount, DeviceId, MasterId, "", 0)
+                    Dim intPrivilege As Integer = strPrivilege
+                    ServiceManagement.getEmployeeIdbyDeviceCodeForWeb(sSource, t_mCurrentEmployee.DeviceCode, 1, PrimaryKey, objErrorObj, intPrivilege, DeviceId, MasterId, "", 0)
                     ' Add Biodata to userbio
                     objErrorObj = New ErrorObj()
-                    Dim CurrentSystemLanguage As String = ""
 
-                    ServiceManagement.SaveEmployeeBioForWeb(sSource, PrimaryKey, CurrentSystemLanguage, strPassword, strCard, intUserGroup, arrListBioData, strPrimaryKey, strStatus, objErrorObj, cur, t_mCurrentEmployee.DeviceCode, "-1", "", "", CInt(strFingerPrintIndex))
+                    ServiceManagement.SaveEmployeeBioForWeb(sSource, PrimaryKey, "", strPassword, strCard, intUserGroup, arrListBioData, strPrimaryKey, strStatus, objErrorObj, cur, t_mCurrentEmployee.DeviceCode, "-1", "", "", CInt(strFingerPrintIndex))
                     If ErrorOccured(objErrorObj, strSplitChars(nDirtycount) & "/" & strData, SerialNo, sSource, "AddUserFPs", DirPath) Then
                         Return False
                     End If
@@ -816,7 +811,7 @@ Public Class global_asax
         Dim strPrimaryKey As String = ""
         Dim strStatus = "9"
         Dim strBioData As String = ""
-        Dim strVerifMethod As Integer = 0
+        Dim intTemplateSize As Integer = 0
         Dim arrListBioData As ArrayList = Nothing
         Dim strFingerPrintIndex As String = ""
         Dim strSplitChars() As String
@@ -847,18 +842,17 @@ Public Class global_asax
                     strFingerPrintIndex = singleuserdetailStr(1).Replace("FID=", "")
 
                     Try
-                        strVerifMethod = CInt(singleuserdetailStr(2).Replace("SIZE=", ""))
+                        intTemplateSize = CInt(singleuserdetailStr(2).Replace("SIZE=", ""))
                     Catch ex As Exception
-                        strVerifMethod = 1648
+                        intTemplateSize = 1648
                     End Try
-                    If (strVerifMethod < 700) Then
+                    If (intTemplateSize < 700) Then
                         strStatus = "9"
                     Else
                         strStatus = "10"
                     End If
                     strBioData = singleuserdetailStr(4).Replace("TMP=", "")
-                    Dim bData As String = strBioData
-                    Dim strBio = Encryption64.Encrypt(bData, "YOUR_ENCRYPTION_KEY")
+                    Dim strBio = Encryption64.Encrypt(strBioData, "YOUR_ENCRYPTION_KEY")
 
                     t_mFaceData.Biotype = "Face"
                     t_mFaceData.Version = strStatus
@@ -866,13 +860,12 @@ Public Class global_asax
                     t_mFaceData.BiodataTemplate = strBio
                     arrListFaceData.Add(t_mFaceData)
                     Dim PrimaryKey As Integer = 0
-                    Dim stupcount As Integer = strPrivilege
+                    Dim intPrivilege As Integer = strPrivilege
 
-                    ServiceManagement.getEmployeeIdbyDeviceCodeForWeb(sSource, t_mCurrentEmployee.DeviceCode, 1, PrimaryKey, objErrorObj, stupcount, DeviceId, MasterId, "", 0)
+                    ServiceManagement.getEmployeeIdbyDeviceCodeForWeb(sSource, t_mCurrentEmployee.DeviceCode, 1, PrimaryKey, objErrorObj, intPrivilege, DeviceId, MasterId, "", 0)
 
                     ' Add Biodata to userbio
                     objErrorObj = New ErrorObj()
-                    Dim CurrentSystemLanguage As String = ""
 
                     ServiceManagement.SaveEmployeeFace(sSource, PrimaryKey, arrListFaceData, objErrorObj, cur, t_mCurrentEmployee.DeviceCode)
                     If ErrorOccured(objErrorObj, strSplitChars(nDirtycount) & "/" & strData, SerialNo, sSource, "AddUserFaces", DirPath) Then
@@ -893,18 +886,17 @@ Public Class global_asax
                     strFingerPrintIndex = 121
 
                     Try
-                        strVerifMethod = CInt(singleuserdetailStr(3).Replace("Size=", ""))
+                        intTemplateSize = CInt(singleuserdetailStr(3).Replace("Size=", ""))
                     Catch ex As Exception
-                        strVerifMethod = 309520
+                        intTemplateSize = 309520
                     End Try
-                    If (strVerifMethod < 700) Then
+                    If (intTemplateSize < 700) Then
                         strStatus = "9"
                     Else
                         strStatus = "10"
                     End If
                     strBioData = singleuserdetailStr(4).Replace("Content=", "")
-                    Dim bData As String = strBioData
-                    Dim strBio = Encryption64.Encrypt(bData, "YOUR_ENCRYPTION_KEY")
+                    Dim strBio = Encryption64.Encrypt(strBioData, "YOUR_ENCRYPTION_KEY")
 
                     t_mFaceData.Biotype = "Face"
                     t_mFaceData.Version = strStatus
@@ -912,13 +904,12 @@ Public Class global_asax
                     t_mFaceData.BiodataTemplate = strBio
                     arrListFaceData.Add(t_mFaceData)
                     Dim PrimaryKey As Integer = 0
-                    Dim stupcount As Integer = strPrivilege
+                    Dim intPrivilege As Integer = strPrivilege
 
-                    ServiceManagement.getEmployeeIdbyDeviceCodeForWeb(sSource, t_mCurrentEmployee.DeviceCode, 1, PrimaryKey, objErrorObj, stupcount, DeviceId, MasterId, "", 0)
+                    ServiceManagement.getEmployeeIdbyDeviceCodeForWeb(sSource, t_mCurrentEmployee.DeviceCode, 1, PrimaryKey, objErrorObj, intPrivilege, DeviceId, MasterId, "", 0)
 
                     ' Add Biodata to userbio
                     objErrorObj = New ErrorObj()
-                    Dim CurrentSystemLanguage As String = ""
 
                     ServiceManagement.SaveEmployeeAndroidFace(sSource, PrimaryKey, arrListFaceData, objErrorObj, cur, t_mCurrentEmployee.DeviceCode)
                     If ErrorOccured(objErrorObj, strSplitChars(nDirtycount) & "/" & strData, SerialNo, sSource, "AddUserFaces", DirPath) Then
@@ -1004,12 +995,11 @@ Public Class global_asax
                     arrListFingerData.Add(t_mFingerData)
                     Dim PrimaryKey As Integer = 0
                     If Not t_mCurrentEmployee.DeviceCode.Contains("BIODATA Pin") Then
-                        Dim stupcount As Integer = strPrivilege
+                        Dim intPrivilege As Integer = strPrivilege
 
-                        ServiceManagement.getEmployeeIdbyDeviceCodeForWeb(sSource, t_mCurrentEmployee.DeviceCode, 1, PrimaryKey, objErrorObj, stupcount, DeviceId, MasterId, "", 0)
+                        ServiceManagement.getEmployeeIdbyDeviceCodeForWeb(sSource, t_mCurrentEmployee.DeviceCode, 1, PrimaryKey, objErrorObj, intPrivilege, DeviceId, MasterId, "", 0)
                         ' Add Biodata to userbio
                         objErrorObj = New ErrorObj()
-                        Dim CurrentSystemLanguage As String = ""
 
                         ServiceManagement.SaveEmployeeBioData(sSource, PrimaryKey, arrListFingerData, objErrorObj, cur, t_mCurrentEmployee.DeviceCode)
                         If ErrorOccured(objErrorObj, strSplitChars(nDirtycount) & "/" & strData, SerialNo, sSource, "AddUserPalms", DirPath) Then
@@ -1057,12 +1047,11 @@ Public Class global_asax
                     strContent = singleuserdetailStr(3).Replace("Content=", "")
 
                     Dim PrimaryKey As Integer = 0
-                    Dim stupcount As Integer = 0
+                    Dim intPrivilege As Integer = 0
 
-                    ServiceManagement.getEmployeeIdbyDeviceCodeForWeb(sSource, t_mCurrentEmployee.DeviceCode, 1, PrimaryKey, objErrorObj, stupcount, DeviceId, MasterId, "", 0)
+                    ServiceManagement.getEmployeeIdbyDeviceCodeForWeb(sSource, t_mCurrentEmployee.DeviceCode, 1, PrimaryKey, objErrorObj, intPrivilege, DeviceId, MasterId, "", 0)
                     ' Add Biodata to userbio
                     objErrorObj = New ErrorObj()
-                    Dim CurrentSystemLanguage As String = ""
                     If (strContent <> "") Then
                         ServiceManagement.SaveEmployeeBioPic(sSource, PrimaryKey, strContent, objErrorObj, cur, t_mCurrentEmployee.DeviceCode)
                         If ErrorOccured(objErrorObj, strSplitChars(nDirtycount) & "/" & strData, SerialNo, sSource, "AddUserPic", DirPath) Then

@@ -175,9 +175,9 @@ Public Class Manage_DeleteUsersFromDevice
                         eBioServerLibrary.Manage.DeviceManagement.GetSlaveDeviceListByMaster(dvdevices, deviceIds(i).ToString(), ErrorObj)
 
                         For Each dr As DataRowView In dvdevices
-                            Dim slaveMAC As String = dr("SerialNumber")
+                            Dim slaveSerialNumber As String = dr("SerialNumber")
 
-                            eBioServerLibrary.Manage.DeviceManagement.AddDeviceCommand(slaveMAC, objComand, DateAdded, DummyDate, ErrorObj)
+                            eBioServerLibrary.Manage.DeviceManagement.AddDeviceCommand(slaveSerialNumber, objComand, DateAdded, DummyDate, ErrorObj)
 
                         Next
                         If (ErrorObj.Message <> "") Then ShowMessage(ErrorObj.Message)

@@ -1645,7 +1645,7 @@ Public Class Manage_DeviceList
                     ' This needs the SerialNumber primary key, and the serial must be present in
                     ' the last bind.
                     drDevice = dtTempDevices.Rows.Find(strSerialNumber)
-                    strDeviceId = CType(drDevice("DeviceId") & ",", String)
+                    strDeviceId = drDevice("DeviceId") & ","
                     objDeviceCommand.Title = "Reset OpStamp"
                     objDeviceCommand.DeviceCommand = "C:UniqueId:CHECK" + vbLf
                     objDeviceCommand.Type = "Reset OpStamp"
@@ -1678,7 +1678,7 @@ Public Class Manage_DeviceList
                 strCommandTime = "1900-01-01"
                 strSerialNumber = dtTempDevices.Rows(i)("SerialNumber").ToString()
                 drDevice = dtTempDevices.Rows.Find(strSerialNumber)
-                strDeviceId = CType(drDevice("DeviceId") & ",", String)
+                strDeviceId = drDevice("DeviceId") & ","
                 objDeviceCommand.Title = "Reset OpStamp"
                 objDeviceCommand.DeviceCommand = "C:UniqueId:CHECK" + vbLf
                 objDeviceCommand.Type = "Reset OpStamp"

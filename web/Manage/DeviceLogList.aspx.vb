@@ -77,9 +77,9 @@ Partial Class Manage_DeviceLogList
             Dim dtToDate As Date = CommonFunctions.LastDayOfMonth(dtFromDate)
 
             ' A 30-day month gives items 1 to 30, with text equal to value.
-            For method As Integer = 0 To CType(dtToDate.ToString("dd"), Integer) - 1
-                Me.ddlFromDate.Items.Insert(method, New ListItem(method + 1, method + 1))
-                Me.ddlToDate.Items.Insert(method, New ListItem(method + 1, method + 1))
+            For intDay As Integer = 0 To CType(dtToDate.ToString("dd"), Integer) - 1
+                Me.ddlFromDate.Items.Insert(intDay, New ListItem(intDay + 1, intDay + 1))
+                Me.ddlToDate.Items.Insert(intDay, New ListItem(intDay + 1, intDay + 1))
             Next
             Me.ddlFromDate.SelectedValue = "1"
             ' The default range covers the whole month.

@@ -673,7 +673,7 @@ Partial Class Manage_UploadUsersToDevice
         Dim EmployeeCount As Integer
 
         EmployeeCount = 0
-        Dim Grpct, Usrct, EmpId As Integer
+        Dim EmpId As Integer
 
         Dim TotalFC As Integer = 0
         i = 0
@@ -688,8 +688,6 @@ Partial Class Manage_UploadUsersToDevice
         End If
 
 
-        Grpct = 0
-        Usrct = 0
         EmpId = 0
 
 
@@ -820,7 +818,6 @@ Partial Class Manage_UploadUsersToDevice
 
                         For Each drv As DataRowView In dvSelectedEmployees
                             Dim FId As String
-                            Dim Face_ As String
                             Dim FaceContent1 As String = ""
                             Dim FaceContent2 As String = ""
                             Dim FaceContentSeason As String = ""
@@ -838,22 +835,20 @@ Partial Class Manage_UploadUsersToDevice
 
                             End Try
 
-                            Dim repeater As String
+                            Dim strFace As String
 
                             ' Only DBTypeCode "123" keeps the face in the two split columns;
                             ' otherwise the single Bio column is decrypted.
                             If DatabaseConnection.DBTypeCode = "123" Then
-                                repeater = Encryption64.Decrypt(FaceContentSeason, "YOUR_ENCRYPTION_KEY")
+                                strFace = Encryption64.Decrypt(FaceContentSeason, "YOUR_ENCRYPTION_KEY")
                             Else
-                                repeater = Encryption64.Decrypt(drv("Bio"), "YOUR_ENCRYPTION_KEY")
+                                strFace = Encryption64.Decrypt(drv("Bio"), "YOUR_ENCRYPTION_KEY")
                             End If
 
                             FId = ""
-                            Face_ = ""
                             FId = drv("BioId")
-                            Face_ = repeater
 
-                            ExecuteDeviceCommands_AddUserFace(Trim(UserPin), FId, repeater)
+                            ExecuteDeviceCommands_AddUserFace(Trim(UserPin), FId, strFace)
 
                         Next
 

@@ -271,7 +271,6 @@ Public Class Manage_UploadUsersToMultipleDevice
         Dim EmployeeBioData As New DataView
         Dim objStatus As New eBioServerLibrary.Data.Common.ErrorObj
         Dim i As Integer = 0
-        Dim NoofBio As Integer
         Dim Palmcout As Integer
         Dim facecount As Integer
         Dim FPcount As Integer
